@@ -15,6 +15,8 @@ Friend Class Test_TestE2
     ' Put your test plan methods here.
 
     Const MAX_MULTISPI_DEVICES As UInt16 = 16
+    Const TEST_PASSED As Integer = 1
+    Const TEST_FAILED As Integer = 0
 
     Const E2_FILE_PREFIX As String = "e2_"
     Const TE2_FILE_PREFIX As String = "te2_"

@@ -556,6 +556,7 @@ Partial Friend Class Test_TestEngine
 
     Private Enum BCTypes As Integer
         UNKNOWN = 0
+        BC3_EXT = 7
         BC3MM = 8
         BC3ROM = 9
         BC3AudioFlash = 10
@@ -581,10 +582,26 @@ Partial Friend Class Test_TestEngine
         POST23 = 2
         POST24 = 3
         POST25 = 4
+        x6 = 5
+        V10 = 6
+        _383x = 7
+        v023_8667 = 8
+        RADIOTEST_FW = 9
+        Rev1 = 10
+        Rev1p1 = 11
         ''' <summary>
         ''' LATEST is 65535, the UShort maximum, so it is above every other revision.
         ''' </summary>
         LATEST = 65535
+    End Enum
+
+    Private Enum BlueCoreVersions As UInt16
+        TH_1_3 = 13
+        TH_1_4 = 14
+    End Enum
+
+    Private Enum BlueCoreChipType As Integer
+        ecmd_chip_version_bluecore4_rom_bc6 = 12
     End Enum
 
 #End Region

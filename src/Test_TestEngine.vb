@@ -16,7 +16,22 @@ Partial Friend Class Test_TestEngine
 
     Private Const GIAC As Long = &H9E8B33
     Private Const PSKEY_BDADDR As UInt32 = &H1
-    Private Const PSKEY_USR0 As UInt32 = &H28A
+
+    ' Results: the library returns 1 for success and 0 for failure
+    Private Const TestPassed As Integer = 1
+    Private Const TestFailed As Integer = 0
+    Private Const TestPass As Integer = 1
+    Private Const TestFail As Integer = 0
+    Private Const TestContinueIfFail As Integer = 1
+    Private Const PASSED As Integer = 1
+    Private Const FAILED As Integer = 0
+    Private Const SUPPRESS_OK As Integer = 1
+    Private Const TEST_WARM_RESET_TIMEOUT As Integer = 5000
+
+    ' SPI lock states read by bccmdGetSpiLockStatus
+    Private Const SPI_UNLOCKED_KEY_UNSET As UInt16 = 0
+    Private Const SPI_UNLOCKED_KEY_SET As UInt16 = 1
+    Private Const SPI_LOCKED_KEY_SET As UInt16 = 2
 
     ' PS Keys
     ' =======

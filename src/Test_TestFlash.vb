@@ -1799,7 +1799,7 @@ failed:
             End Try
 
             ' Bit 0 of the bit error field must be clear after the spawned program.
-            If Me.RunTest(tf1.GetBitErrorField() And 1, 0, "flmGetBitErrorField", False) <> TP_PASS Then GoTo failed
+            If Me.RunTest(CInt(tf1.GetBitErrorField() And 1), 0, "flmGetBitErrorField", False) <> TP_PASS Then GoTo failed
 
         Finally
             tf1.Close()

@@ -342,7 +342,7 @@ Friend Class MainWindow
 	Private Sub MainWindow_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
         Dim rk As RegistryKey
 
-		logFile.Close()
+		If logFile IsNot Nothing Then logFile.Close()
 
         'save the path to our tested builds from the user's point of view - ie relative or absolute they will know what it is but
         'a developer may have an executable based in a different location in his path due to his standard development arrangements.
