@@ -96,6 +96,7 @@ Public Class WindowTests
             Assert.Equal(folder, key.GetValue("Test Files Folder"))
         End Using
         OnUi(Sub() Assert.Equal(folder, FolderBox().Text))
+        Registry.CurrentUser.DeleteSubKeyTree("Software\ZalriDor", False)
     End Sub
 
 End Class
