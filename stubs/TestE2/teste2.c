@@ -6,7 +6,6 @@
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
-#include <ctype.h>
 #include "../common/hw.h"
 
 #define MAX_POSITIONS 16
@@ -36,6 +35,7 @@ static unsigned short detected, failed;
 static volatile int busy;
 static int result;
 static pthread_t worker;
+static int started;
 static job pending;
 static char lastError[512] = "No error";
 
@@ -65,7 +65,7 @@ static int reach(int sec, int write, eeprom **e)
 {
     long kbit = hw_int(sec, "eeprom", 0), sda = hw_int(sec, "sda", 7), scl = hw_int(sec, "scl", 6);
     int i;
-    if (sec < 0) return fail(-1, "No device at this multi-SPI position");
+    if (sec < 0) return fail(-1, "No device answers at this multi-SPI position");
     if (kbit <= 0) return fail(10, "No EEPROM acknowledged on the I2C bus");
     if ((pioSda != PIO_DEFAULT && pioSda != sda) || (pioScl != PIO_DEFAULT && pioScl != scl))
         return fail(10, "No acknowledge from the EEPROM: it is wired to SDA PIO %ld, SCL PIO %ld", sda, scl);
@@ -86,44 +86,47 @@ static int reach(int sec, int write, eeprom **e)
 }
 
 /* Reads the (address, word) records of an .xpv file: "address word" lines, or "@address" followed by lines of
-   consecutive words (the older format). Returns the count, or -1 when the file cannot be read. */
+   consecutive words (the older format), all hex. Returns the count; -1 when the file cannot be read, -2 when it
+   holds something else. */
 static long records(const char *name, unsigned long **addrs, unsigned short **words)
 {
     char path[4096], line[1024], *tok, *end;
     long n = 0, cap = 0;
-    unsigned long at = 0;
-    int block = 0;
+    unsigned long at = 0, value, addr = 0;
+    int block = 0, haveAddr = 0;
     FILE *f;
+    *addrs = NULL;
+    *words = NULL;
     snprintf(path, sizeof path, "%s", name);
     hw_fix_path(path);
     if ((f = fopen(path, "r")) == NULL) return -1;
-    *addrs = NULL;
-    *words = NULL;
     while (fgets(line, sizeof line, f)) {
-        unsigned long v[2];
-        int k = 0;
         if ((tok = strchr(line, '#')) != NULL) *tok = 0;
         for (tok = strtok(line, " \t\r\n"); tok; tok = strtok(NULL, " \t\r\n")) {
+            value = strtoul(*tok == '@' ? tok + 1 : tok, &end, 16);
+            if (*end) {
+                n = -2;
+                break;
+            }
             if (*tok == '@') {
-                at = strtoul(tok + 1, NULL, 16);
+                at = value;
                 block = 1;
-                continue;
+            } else if (!block && !haveAddr) {
+                addr = value;
+                haveAddr = 1;
+            } else {
+                if (n == cap) {
+                    cap = cap ? cap * 2 : 256;
+                    *addrs = realloc(*addrs, cap * sizeof **addrs);
+                    *words = realloc(*words, cap * sizeof **words);
+                }
+                (*addrs)[n] = block ? at++ : addr;
+                (*words)[n++] = (unsigned short)value;
+                haveAddr = 0;
             }
-            v[k] = strtoul(tok, &end, 16);
-            if (*end || v[k] > 0xFFFF || (!block && k == 0 && !(k = 1))) {
-                if (*end || v[0] > 0xFFFF) { n = -2; break; }
-                continue;
-            }
-            if (n == cap) {
-                cap = cap ? cap * 2 : 256;
-                *addrs = realloc(*addrs, cap * sizeof **addrs);
-                *words = realloc(*words, cap * sizeof **words);
-            }
-            (*addrs)[n] = block ? at++ : v[0];
-            (*words)[n++] = (unsigned short)v[k];
-            k = 0;
         }
         if (n < 0) break;
+        haveAddr = 0;
     }
     fclose(f);
     return n;
@@ -151,7 +154,7 @@ static int run(eeprom *e, const job *j)
         return 0;
     }
     if ((n = records(j->file, &addrs, &words)) < 0)
-        return fail(13, n == -1 ? "Cannot read %s" : "Not a word file: %s", j->file);
+        code = fail(13, n == -1 ? "Cannot read %s" : "Not a word file: %s", j->file);
     for (i = 0; i < n && !code; i++) {
         if (addrs[i] >= size)
             code = fail(12, "Address 0x%04lX is beyond the %ld kbit EEPROM", addrs[i], e->kbit);
@@ -205,8 +208,8 @@ static void *background(void *arg)
 
 static void wait_idle(void)
 {
-    if (busy || worker) pthread_join(worker, NULL);
-    worker = 0;
+    if (started) pthread_join(worker, NULL);
+    started = 0;
 }
 
 /* Runs the job now (blocking), or starts it and returns 0 at once; te2IsBusy and te2GetResult then tell. */
@@ -222,7 +225,7 @@ static int start(int op, unsigned short value, unsigned short mask, const char *
     snprintf(j.file, sizeof j.file, "%s", file ? file : "");
     if (blocking) return perform(&j, broadcast);
     pending = j;
-    busy = 1;
+    busy = started = 1;
     pthread_create(&worker, NULL, background, broadcast ? (void *)1 : NULL);
     return 0;
 }
@@ -247,9 +250,10 @@ int te2Close(void)
 }
 
 /* Opens the port; a position with no device opens too (nothing is probed), but a locked chip needs its key. */
-int te2OpenSpiUnlock(int devType, int port, short devPos, const char *key)
+static int open_port(int devType, int port, int devPos, const char *key, int keyed)
 {
     int sec, code = 0;
+    char number[16];
     const char *lock;
     te2Close();
     if (devPos < -1 || devPos >= MAX_POSITIONS) return fail(-1, "No multi-SPI position %d", devPos);
@@ -259,15 +263,16 @@ int te2OpenSpiUnlock(int devType, int port, short devPos, const char *key)
     spiPos = devPos < 0 ? 0 : devPos;
     sec = board(spiPos);
     lock = sec >= 0 ? hw_get(sec, "key") : NULL;
-    if (hw_find(devType == 1 ? "lpt" : "spi", (sprintf(lastError, "%d", port), lastError)) < 0)
+    sprintf(number, "%d", port);
+    if (hw_find(devType == 1 ? "lpt" : "spi", number) < 0)
         code = fail(-1, "No %s SPI port %d", devType == 1 ? "LPT" : "USB", port);
-    else if (key && (strlen(key) < 16 || strlen(key) > 32 || strspn(key, "0123456789abcdefABCDEF") != strlen(key)))
-        code = fail(-1, "An SPI unlock key is 16 to 32 hex digits");
-    else if (key && !lock)
+    else if (keyed && (!key || strlen(key) < 16 || strlen(key) > 32 || strspn(key, "0123456789abcdefABCDEF") != strlen(key)))
+        code = fail(-1, key ? "An SPI unlock key is 16 to 32 hex digits" : "No SPI unlock key given");
+    else if (keyed && !lock)
         code = fail(-1, "The device at position %d is not SPI lockable", spiPos);
-    else if (key && strcasecmp(key, lock) != 0)
+    else if (keyed && strcasecmp(key, lock) != 0)
         code = fail(-1, "Wrong SPI unlock key");
-    else if (!key && sec >= 0 && hw_int(sec, "locked", 0))
+    else if (!keyed && sec >= 0 && hw_int(sec, "locked", 0))
         code = fail(-1, "The device is SPI locked: open it with its unlock key");
     hw_unlock();
     opened = code == 0;
@@ -276,21 +281,30 @@ int te2OpenSpiUnlock(int devType, int port, short devPos, const char *key)
 
 int te2Open(int devType, int port, short devPos)
 {
-    return te2OpenSpiUnlock(devType, port, devPos, NULL);
+    return open_port(devType, port, devPos, NULL, 0);
 }
 
-int te2OpenSpiUnlockTrans(const char *trans, const char *key)
+int te2OpenSpiUnlock(int devType, int port, short devPos, const char *key)
+{
+    return open_port(devType, port, devPos, key, 1);
+}
+
+/* Transport strings read "SPITRANS=USB SPIPORT=<n>" (or LPT). */
+static int open_trans(const char *trans, const char *key, int keyed)
 {
     const char *p = trans ? strstr(trans, "SPIPORT=") : NULL;
     if (!p || !strstr(trans, "SPITRANS=")) return fail(-1, "Not an SPI transport: %s", trans ? trans : "(null)");
-    return te2OpenSpiUnlock(strstr(trans, "SPITRANS=LPT") ? 1 : 2, atoi(p + 8), 0, key);
+    return open_port(strstr(trans, "SPITRANS=LPT") ? 1 : 2, atoi(p + 8), 0, key, keyed);
 }
 
 int te2OpenTrans(const char *trans)
 {
-    int code = te2OpenSpiUnlockTrans(trans, "");
-    if (code && !strcmp(lastError, "An SPI unlock key is 16 to 32 hex digits")) return -1;
-    return code;
+    return open_trans(trans, NULL, 0);
+}
+
+int te2OpenSpiUnlockTrans(const char *trans, const char *key)
+{
+    return open_trans(trans, key, 1);
 }
 
 int te2Fill(unsigned short value, int blocking)
