@@ -39,7 +39,7 @@ Friend Module TestEngineLib
     Declare Function bccmdGetBuildId Lib "TestEngine" (ByVal handle As UInt32, ByRef buildId As UInt16) As Int32
 
     Declare Function bccmdGetChipAnaVer Lib "TestEngine" (ByVal handle As UInt32, ByRef major As Byte, _
-        ByRef minor As Byte, ByRef variant As Byte) As Int32
+        ByRef minor As Byte, ByRef anaVariant As Byte) As Int32
 
     Declare Function bccmdGetChipRevision Lib "TestEngine" (ByVal handle As UInt32, ByRef revision As UInt16) As Int32
 
