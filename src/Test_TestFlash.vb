@@ -58,6 +58,8 @@ Friend Class Test_TestFlash
             "This tests the SQIF flash writing function of the TestFlash library in non-blocking mode." & vbCrLf & _
             "Requires a Gordon (or other chip) with SQIF Flash. Execute TestFlashEraseSqifFlash before this test if confirming afterwards." & vbCrLf & _
             "The flash should be checked with NvsCmd after running this test.")
+        Me.AddTestPlan("TestFlashGangErase", AddressOf Me.TestFlashGangErase, 16, 1, _
+            "This erases the flash of all devices connected to a gang programmer, before the gang tests.")
         Me.AddTestPlan("TestFlashGangBlock", AddressOf Me.TestFlashGangBlock, 16, 1, _
             "This tests flash programming over a multi-spi connection in blocking mode." & vbCrLf & _
             "This test is set up to auto-detect devices and program all." & vbCrLf & _
@@ -1333,6 +1335,7 @@ failed:
         ' this test plan has passed
         result = TP_PASS
 failed:
+        TestFlash.flClose()
 
         Return result
 

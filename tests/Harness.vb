@@ -151,8 +151,10 @@ Friend Module Harness
             Dim yes As Boolean = answer Is Nothing OrElse answer(text)
             box.Invoke(Sub()
                            For Each b As Button In box.Controls.OfType(Of Button)()
-                               If (yes AndAlso (b.DialogResult = DialogResult.OK OrElse b.DialogResult = DialogResult.Yes)) OrElse _
-                                  (Not yes AndAlso (b.DialogResult = DialogResult.Cancel OrElse b.DialogResult = DialogResult.No)) Then
+                               ' Mono's message box buttons carry no DialogResult: their text tells them apart.
+                               Dim t As String = b.Text.Replace("&", "")
+                               If (yes AndAlso (b.DialogResult = DialogResult.OK OrElse b.DialogResult = DialogResult.Yes OrElse t = "OK" OrElse t = "Yes")) OrElse _
+                                  (Not yes AndAlso (b.DialogResult = DialogResult.Cancel OrElse b.DialogResult = DialogResult.No OrElse t = "Cancel" OrElse t = "No")) Then
                                    b.PerformClick()
                                    Return
                                End If
