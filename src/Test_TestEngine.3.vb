@@ -302,7 +302,7 @@ theExit:
     ''' </summary>
     Public Function TestPlanPcmLb() As Integer
 
-        TestPlanPcmLb = PASS
+        TestPlanPcmLb = FAIL
 
         If RunTest(NewConnection(master), 1, "initTestEngine", False) <> PASS Then Exit Function
 
@@ -329,7 +329,7 @@ theExit:
     ''' </summary>
     Public Function TestPlanPcmExtLb() As Integer
 
-        TestPlanPcmExtLb = PASS
+        TestPlanPcmExtLb = FAIL
 
         If RunTest(NewConnection(master), 1, "initTestEngine", False) <> PASS Then Exit Function
 
@@ -356,7 +356,7 @@ theExit:
     ''' </summary>
     Public Function TestPlanPcmTimingIn() As Integer
 
-        TestPlanPcmTimingIn = PASS
+        TestPlanPcmTimingIn = FAIL
 
         If RunTest(NewConnection(master), 1, "initTestEngine", False) <> PASS Then Exit Function
 

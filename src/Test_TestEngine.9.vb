@@ -118,6 +118,7 @@ ExitFunction:
 
         If (RunTest(vmWrite(master.Handle, writeData), TestContinueIfFail, "vmWrite", False) <> TestPass) Then GoTo ExitFunction
         ReDim readData(0 To 5)
+        readData(0) = 6
         ' readData holds exactly the six words written above.
         If (RunTest(vmRead(master.Handle, readData, 1000), TestContinueIfFail, "vmRead", False) <> TestPass) Then GoTo ExitFunction
         ' Checking the length word first reports a size mismatch on its own. The loop below then

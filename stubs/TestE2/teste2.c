@@ -262,7 +262,7 @@ static int open_port(int devType, int port, int devPos, const char *key, int key
     spiPort = port;
     spiPos = devPos < 0 ? 0 : devPos;
     sec = board(spiPos);
-    lock = sec >= 0 ? hw_get(sec, "key") : NULL;
+    lock = sec >= 0 ? hw_get(sec, "spikey") : NULL;
     sprintf(number, "%d", port);
     if (hw_find(devType == 1 ? "lpt" : "spi", number) < 0)
         code = fail(-1, "No %s SPI port %d", devType == 1 ? "LPT" : "USB", port);
@@ -272,7 +272,7 @@ static int open_port(int devType, int port, int devPos, const char *key, int key
         code = fail(-1, "The device at position %d is not SPI lockable", spiPos);
     else if (keyed && strcasecmp(key, lock) != 0)
         code = fail(-1, "Wrong SPI unlock key");
-    else if (!keyed && sec >= 0 && hw_int(sec, "locked", 0))
+    else if (!keyed && sec >= 0 && hw_int(sec, "spilocked", 0))
         code = fail(-1, "The device is SPI locked: open it with its unlock key");
     hw_unlock();
     opened = code == 0;
