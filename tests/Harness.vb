@@ -109,7 +109,9 @@ Friend Module Harness
             Optional ByVal timeoutSeconds As Integer = 120) As String
         Dim w As MainWindow = Window()
         OnUi(Sub()
-                 If w.DllSel.Text <> dll Then Choose(w.DllSel, dll)
+                 ' Chosen again, so that the port lists show the hardware as it is now.
+                 w.DllSel.SelectedIndex = 0
+                 Choose(w.DllSel, dll)
                  Choose(w.TestPlanSelector, plan)
                  Choose(w.ConnMaster, master)
                  Choose(w.MasterPortCombo, masterPort)
