@@ -88,6 +88,14 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub StopAbortsTheRunningPlan()
+        Assert.Throws(Of TimeoutException)(Function() RunPlan("TestEngine", "TestPlanMultiple", "BCSP", "/dev/ttyUSB0", "H4", "/dev/ttyUSB1", runs:=5, timeoutSeconds:=2))
+        Dim log As String = LogText()
+        Assert.Contains("* TESTS ABORTED *", log)
+        Assert.DoesNotContain("TESTS COMPLETED", log)
+    End Sub
+
+    <Fact>
     Public Sub ExitSavesTheTestFilesFolderForTheNextStart()
         Dim folder As String = Path.GetTempPath().TrimEnd("/"c)
         OnUi(Sub() FolderBox().Text = folder)
