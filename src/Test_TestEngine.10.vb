@@ -99,7 +99,7 @@ Partial Class Test_TestEngine
 
         TestPlanPsSpiReliabilityWrapper = RunTest(TestPlanPsSpiReliability(), 1, "TestPlanPsSpiReliability", False)
 
-        TestPlanPsSpiReliabilityWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanPsSpiReliabilityWrapper = 0
 
     End Function
     ''' <summary>
@@ -150,7 +150,7 @@ Partial Class Test_TestEngine
 
         TestPlanHCIReadRemoteNameRequestWrapper = RunTest(TestHCIReadRemoteNameRequest(), 1, "TestHCIReadRemoteNameRequest", False)
 
-        TestPlanHCIReadRemoteNameRequestWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanHCIReadRemoteNameRequestWrapper = 0
 
     End Function
 
@@ -237,7 +237,7 @@ Partial Class Test_TestEngine
 
         TestPlanRefEpHelpersWrapper = RunTest(TestRefEpHelpers(), 1, "TestRefEpHelpers", False)
 
-        TestPlanRefEpHelpersWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanRefEpHelpersWrapper = 0
 
     End Function
 
@@ -331,14 +331,14 @@ Partial Class Test_TestEngine
 
         TestPlanVmStatusWrapper = RunTest(TestVmStatus(), 1, "TestVmStatus", False)
 
-        TestPlanVmStatusWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanVmStatusWrapper = 0
 
     End Function
 
     ''' <summary>
     ''' Corrupts the Bluetooth address and the feature-map key in turn, warm-resets after each
     ''' change, and checks the firmware's status and exit code. The original values are restored at
-    ''' the end.
+    ''' the end, also when a check fails once they have been changed.
     ''' </summary>
     Private Function TestVmStatus() As Integer
         TestVmStatus = 0
@@ -414,17 +414,17 @@ Partial Class Test_TestEngine
 
         ' Write an invalid BT_ADDRESS
         If RunTest(psWriteBdAddr(master.Handle, lap, uap, nap), 1, "psWriteBdAddr", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Thread.Sleep(2000)
 
         ' Now check that the status is boot mode with exit code 2
 
         If RunTest(bccmdGetVmStatus(master.Handle, vmStatus, vmExit), 1, "bccmdGetVmStatus", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Log("VM Status = " & vmStatus.ToString)
         If vmStatus = 4 Then
@@ -433,17 +433,17 @@ Partial Class Test_TestEngine
             Else
                 Log("FAILED. Expected exit code " & 2.ToString & ", got " & vmExit.ToString)
                 IncrementFailures()
-                Exit Function
+                GoTo restore
             End If
         Else
             Log("FAILED. Expected status " & 4.ToString & ", got " & vmStatus.ToString)
             IncrementFailures()
-            Exit Function
+            GoTo restore
         End If
 
         ' Write a valid BT_ADDRESS
         If RunTest(psWriteBdAddr(master.Handle, lap_h, uap_h, nap_h), 1, "psWriteBdAddr", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
 
         ' Break the feature masks
@@ -452,16 +452,16 @@ Partial Class Test_TestEngine
         ' The valid address was written back just above, so the status after this reset reflects
         ' only the changed word in the feature key.
         If RunTest(psWriteUsrValue(master.Handle, 15, 4, pskeyBuffer), 1, "psWriteUsrValue", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
 
         If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Thread.Sleep(2000)
 
         If RunTest(bccmdGetVmStatus(master.Handle, vmStatus, vmExit), 1, "bccmdGetVmStatus", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Log("VM Status = " & vmStatus.ToString)
         If vmStatus = 4 Then
@@ -470,27 +470,27 @@ Partial Class Test_TestEngine
             Else
                 Log("FAILED. Expected exit code " & 1.ToString & ", got " & vmExit.ToString)
                 IncrementFailures()
-                Exit Function
+                GoTo restore
             End If
         Else
             Log("FAILED. Expected status " & 4.ToString & ", got " & vmStatus.ToString)
             IncrementFailures()
-            Exit Function
+            GoTo restore
         End If
 
         ' Write an invalid BT_ADDRESS
         If RunTest(psWriteBdAddr(master.Handle, lap, uap, nap), 1, "psWriteBdAddr", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Thread.Sleep(2000)
 
         ' Now check that the status is boot mode with exit code 2
 
         If RunTest(bccmdGetVmStatus(master.Handle, vmStatus, vmExit), 1, "bccmdGetVmStatus", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Log("VM Status = " & vmStatus.ToString)
         If vmStatus = 4 Then
@@ -499,17 +499,17 @@ Partial Class Test_TestEngine
             Else
                 Log("FAILED. Expected exit code " & 2.ToString & ", got " & vmExit.ToString)
                 IncrementFailures()
-                Exit Function
+                GoTo restore
             End If
         Else
             Log("FAILED. Expected status " & 4.ToString & ", got " & vmStatus.ToString)
             IncrementFailures()
-            Exit Function
+            GoTo restore
         End If
 
         ' Write a valid BT_ADDRESS
         If RunTest(psWriteBdAddr(master.Handle, lap_h, uap_h, nap_h), 1, "psWriteBdAddr", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
 
         ' Break the number of features
@@ -518,16 +518,16 @@ Partial Class Test_TestEngine
         ' The address was restored before this write, so exit code 3 is attributed to the word
         ' value 8352 alone.
         If RunTest(psWriteUsrValue(master.Handle, 15, 4, pskeyBuffer), 1, "psWriteUsrValue", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
 
         If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Thread.Sleep(2000)
 
         If RunTest(bccmdGetVmStatus(master.Handle, vmStatus, vmExit), 1, "bccmdGetVmStatus", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Log("VM Status = " & vmStatus.ToString)
         If vmStatus = 4 Then
@@ -536,28 +536,28 @@ Partial Class Test_TestEngine
             Else
                 Log("FAILED. Expected exit code " & 3.ToString & ", got " & vmExit.ToString)
                 IncrementFailures()
-                Exit Function
+                GoTo restore
             End If
         Else
             Log("FAILED. Expected status " & 4.ToString & ", got " & vmStatus.ToString)
             IncrementFailures()
-            Exit Function
+            GoTo restore
         End If
 
         ' Try witha mixture of errors
 
         pskeyBuffer(3) = 8608
         If RunTest(psWriteUsrValue(master.Handle, 15, 4, pskeyBuffer), 1, "psWriteUsrValue", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
 
         If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Thread.Sleep(2000)
 
         If RunTest(bccmdGetVmStatus(master.Handle, vmStatus, vmExit), 1, "bccmdGetVmStatus", False) <> 1 Then
-            Exit Function
+            GoTo restore
         End If
         Log("VM Status = " & vmStatus.ToString)
         If vmStatus = 4 Then
@@ -566,26 +566,29 @@ Partial Class Test_TestEngine
             Else
                 Log("FAILED. Expected exit code " & 3.ToString & ", got " & vmExit.ToString)
                 IncrementFailures()
-                Exit Function
+                GoTo restore
             End If
         Else
             Log("FAILED. Expected status " & 4.ToString & ", got " & vmStatus.ToString)
             IncrementFailures()
-            Exit Function
+            GoTo restore
         End If
 
-        ' Restore everything to factory state
-
-        If RunTest(psWriteBdAddr(master.Handle, lap_h, uap_h, nap_h), 1, "psWriteBdAddr", False) <> 1 Then
-            Exit Function
-        End If
-        ' pskeyBackup, not pskeyBuffer, is written, because pskeyBuffer(3) still holds the last
-        ' broken value 8608.
-        If RunTest(psWriteUsrValue(master.Handle, 15, 4, pskeyBackup), 1, "psWriteUsrValue", False) <> 1 Then
-            Exit Function
-        End If
+        ' Restore everything to factory state, also after a failed step above, which comes here
+        ' with the result still 0
 
         TestVmStatus = 1
+restore:
+        If RunTest(psWriteBdAddr(master.Handle, lap_h, uap_h, nap_h), 1, "psWriteBdAddr", False) <> 1 Then
+            TestVmStatus = 0
+            Exit Function
+        End If
+        ' pskeyBackup, not pskeyBuffer, is written, because pskeyBuffer(3) may still hold a
+        ' broken value.
+        If RunTest(psWriteUsrValue(master.Handle, 15, 4, pskeyBackup), 1, "psWriteUsrValue", False) <> 1 Then
+            TestVmStatus = 0
+            Exit Function
+        End If
 
     End Function
 #End Region
@@ -613,14 +616,16 @@ Partial Class Test_TestEngine
            ((slave.ChipType <> BCTypes.LEO) And (slave.ChipType <> BCTypes.GEMINI)) Then
             Log("ERROR: Chip types not supported for this test plan")
             IncrementFailures()
+            CloseConnection(slave)
+            CloseConnection(master)
             Exit Function
         End If
 
         ' Do The Test
         TestPlanBLEWrapper = TestPlanBLE()
 
-        TestPlanBLEWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
-        TestPlanBLEWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanBLEWrapper = 0
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> 1 Then TestPlanBLEWrapper = 0
 
     End Function
 #End Region

@@ -70,7 +70,7 @@ Partial Friend Class Test_TestEngine
         Me.Log(STR_SEPARATOR)
 
         TestPlanCapSenseCalibrateWrapper = TestPlanCapSenseCalibrate()
-        TestPlanCapSenseCalibrateWrapper = Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False)
+        If Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False) <> PASSED Then TestPlanCapSenseCalibrateWrapper = FAILED
     End Function
 
     Private Function TestPlanCapSenseCalibrate() As Integer
@@ -124,7 +124,7 @@ Partial Friend Class Test_TestEngine
         Me.Log(STR_SEPARATOR)
 
         TestPlanCapSenseReadWrapper = TestPlanCapSenseRead()
-        TestPlanCapSenseReadWrapper = Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False)
+        If Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False) <> PASSED Then TestPlanCapSenseReadWrapper = FAILED
     End Function
 
     Private Function TestPlanCapSenseRead() As Integer
@@ -152,7 +152,7 @@ Partial Friend Class Test_TestEngine
         Me.Log(STR_SEPARATOR)
 
         TestPlanReadChargerTrimsWrapper = TestPlanReadChargerTrims()
-        TestPlanReadChargerTrimsWrapper = Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False)
+        If Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False) <> PASSED Then TestPlanReadChargerTrimsWrapper = FAILED
     End Function
 
     Private Function TestPlanReadChargerTrims() As Integer
@@ -185,7 +185,7 @@ Partial Friend Class Test_TestEngine
         Me.Log(STR_SEPARATOR)
 
         TestPlanBccmdPio32Wrapper = TestPlanBccmdPio32()
-        TestPlanBccmdPio32Wrapper = Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False)
+        If Me.RunTest(CloseConnection(master), SUPPRESS_OK, "closeTestEngine", False) <> PASSED Then TestPlanBccmdPio32Wrapper = FAILED
     End Function
 
     Private Function TestPlanBccmdPio32() As Integer
@@ -225,7 +225,8 @@ Partial Friend Class Test_TestEngine
         '------------------------------------------------------------------
 
         Direction32 = &H1FFFFFFFUI
-        PioValue32 = &H1FFFFFFFUI
+        ' Every even PIO is set, so neighbouring outputs alternate between 1 and 0.
+        PioValue32 = &H15555555UI
 
         Me.Log("CASE 1: Set all PIOs as output with value 0x" & Hex(PioValue32))
         If Not BccmdSetAndGetPio32(PioMask32, Direction32, PioValue32) = PASSED Then Exit Function
@@ -375,8 +376,9 @@ Partial Friend Class Test_TestEngine
                 piProc.StartInfo.Arguments = "-usb 0 "
             End If
 
-            ' custKey.txt is passed without a path, while the file is written under the startup
-            ' path. Both name the same file only when the current directory is the startup path.
+            ' custKey.txt is passed without a path and is written under the startup path, so the
+            ' tool starts in that folder whatever the current directory is.
+            piProc.StartInfo.WorkingDirectory = Application.StartupPath
             piProc.StartInfo.Arguments = piProc.StartInfo.Arguments & "unlock custKey.txt"
             piProc.Start()
 

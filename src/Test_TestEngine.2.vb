@@ -24,8 +24,8 @@ Partial Friend Class Test_TestEngine
 
         TestPlanHciSetAfhClassWrapper = TestPlanHciSetAfhClass()
 
-        TestPlanHciSetAfhClassWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
-        TestPlanHciSetAfhClassWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> 1 Then TestPlanHciSetAfhClassWrapper = 0
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanHciSetAfhClassWrapper = 0
 
     End Function
     Private Function TestPlanHciSetAfhClass() As Integer
@@ -85,8 +85,8 @@ exit_function:
 
         TestPlanAuthenticationWrapper = TestPlanAuthentication()
 
-        TestPlanAuthenticationWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
-        TestPlanAuthenticationWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> 1 Then TestPlanAuthenticationWrapper = 0
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanAuthenticationWrapper = 0
 
 
     End Function
@@ -187,8 +187,9 @@ exit_function:
         End If
 
         If RunTestBccmd(master.Handle, bccmdEnableDeviceUnderTestMode(master.Handle), 1, "bccmdEnableDeviceUnderTestMode") <> 1 Then GoTo exit_function
-        TestPlanBccmdEnableDutModeWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        TestPlanBccmdEnableDutModeWrapper = 1
 exit_function:
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanBccmdEnableDutModeWrapper = 0
 
     End Function
     Function TestPlanBccmdMemoryWrapper() As Integer
@@ -197,7 +198,7 @@ exit_function:
 
         'run the tests
         TestPlanBccmdMemoryWrapper = RunTest(TestPlanBccmdMemory(), 1, "TestPlanBccmdMemory", False)
-        TestPlanBccmdMemoryWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanBccmdMemoryWrapper = 0
 
 
     End Function
@@ -256,7 +257,7 @@ exit_function:
         'run the test
         Log(STR_SEPARATOR)
         TestPlanBccmdRouteClockWrapper = TestPlanBccmdRouteClock()
-        TestPlanBccmdRouteClockWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanBccmdRouteClockWrapper = 0
     End Function
     Private Function TestPlanBccmdRouteClock() As Integer
         Dim return_value As Integer = 0
@@ -283,7 +284,7 @@ exit_function:
         TestPlanBc3PsuWrapper = TestPlanBccmdBc3Psu()
 
         'log
-        TestPlanBc3PsuWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanBc3PsuWrapper = 0
 
     End Function
     Private Function TestPlanBccmdBc3Psu() As Integer
@@ -312,7 +313,7 @@ exit_function:
         'run the test
         Log(STR_SEPARATOR)
         TestPlanIterationsWrapper = TestPlanIterations()
-        TestPlanIterationsWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanIterationsWrapper = 0
 
     End Function
     Private Function TestPlanIterations() As Integer
@@ -326,6 +327,7 @@ exit_function:
         log_string = "Bluetooth Address = " & Hex(master.BtAddr.nap) & "-" & Hex(master.BtAddr.uap) & "-" & Hex(master.BtAddr.lap)
         Log(log_string) 'log BD ADDR
 
+        return_value = 1
 exit_function:
         TestPlanIterations = return_value
     End Function
@@ -341,8 +343,8 @@ exit_function:
         Log(STR_SEPARATOR)
         TestPlanSoakWrapper = TestPlanSoak()
 
-        TestPlanSoakWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
-        TestPlanSoakWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> 1 Then TestPlanSoakWrapper = 0
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanSoakWrapper = 0
 
 
     End Function
@@ -350,10 +352,10 @@ exit_function:
         Dim return_value As Integer = 0
 
         Log(STR_SEPARATOR)
-        ' Both tests always run, whatever the first one returns, and only the second result is
-        ' kept.
+        ' Both tests always run, whatever the first one returns, and the plan passes only when
+        ' both pass.
         return_value = RunTest(TestHCIInquiry(), 1, "TestHCIInquiry", True)
-        return_value = RunTest(TestHCIConnection(), 1, "TestHCIConnection", True)
+        If RunTest(TestHCIConnection(), 1, "TestHCIConnection", True) <> 1 Then return_value = 0
 
         TestPlanSoak = return_value
     End Function
@@ -367,19 +369,19 @@ exit_function:
         'run the test
         Log(STR_SEPARATOR)
         TestPlanSpiWrapper = TestPlanSpi()
-        TestPlanSpiWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
-        TestPlanSpiWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanSpiWrapper = 0
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> 1 Then TestPlanSpiWrapper = 0
     End Function
     Private Function TestPlanSpi() As Integer
         Dim return_value As Integer = 0
 
         Log(STR_SEPARATOR)
-        ' All four tests run regardless of earlier failures, and the value returned is the result
-        ' of the last one only.
+        ' All four tests run regardless of earlier failures, and the plan passes only when all
+        ' four pass.
         return_value = RunTest(TestPlanRadiotest(), 1, "TestPlanRadiotest", True)
-        return_value = RunTest(TestPlanPSKey(), 1, "TestPlanPSKey", True)
-        return_value = RunTest(TestBccmd(), 1, "TestBccmd", True)
-        return_value = RunTest(TestSpiUnsupported(), 1, "TestSpiUnsupported", True)
+        If RunTest(TestPlanPSKey(), 1, "TestPlanPSKey", True) <> 1 Then return_value = 0
+        If RunTest(TestBccmd(), 1, "TestBccmd", True) <> 1 Then return_value = 0
+        If RunTest(TestSpiUnsupported(), 1, "TestSpiUnsupported", True) <> 1 Then return_value = 0
 
         TestPlanSpi = return_value
     End Function
@@ -392,7 +394,7 @@ exit_function:
         'run the test
         Log(STR_SEPARATOR)
         TestPlanBccmdFailWrapper = TestPlanBccmdFail()
-        TestPlanBccmdFailWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanBccmdFailWrapper = 0
 
     End Function
     Private Function TestPlanBccmdFail() As Integer
@@ -430,7 +432,7 @@ exit_function:
         TestPlanXtalWrapper = TestPlanXtal()
 
         'log
-        TestPlanXtalWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanXtalWrapper = 0
 
     End Function
     Function TestPlanXtal() As Integer

@@ -29,8 +29,11 @@ Partial Friend Class Test_TestEngine : Inherits Test
         Log("Writing Trim = " & CStr(val))
         If RunTestBccmd(master.Handle, bccmdSetAnaXtalFtrim(master.Handle, val), 1, "bccmdSetAnaXtalFtrim") <> PASS Then Exit Function
 
-        ' Now read back to verify
-        If RunTestBccmd(master.Handle, bccmdGetAnaXtalFtrim(master.Handle, data), 1, "bccmdGetAnaXtalFtrim") <> PASS Then Exit Function
+        ' Now read back to verify, restoring the original trim if the read fails
+        If RunTestBccmd(master.Handle, bccmdGetAnaXtalFtrim(master.Handle, data), 1, "bccmdGetAnaXtalFtrim") <> PASS Then
+            RunTestBccmd(master.Handle, bccmdSetAnaXtalFtrim(master.Handle, initial), 1, "bccmdSetAnaXtalFtrim")
+            Exit Function
+        End If
         Log("Read Trim = " & CStr(data))
 
         ' Restore
@@ -67,8 +70,11 @@ Partial Friend Class Test_TestEngine : Inherits Test
         Log("Writing Trim = " & CStr(val))
         If RunTest(psWriteXtalFtrim(master.Handle, val), 1, "psWriteXtalFtrim", False) <> PASS Then Exit Function
 
-        ' Now read back to verify
-        If RunTest(psReadXtalFtrim(master.Handle, data), 1, "psReadXtalFtrim", False) <> PASS Then Exit Function
+        ' Now read back to verify, restoring the original trim if the read fails
+        If RunTest(psReadXtalFtrim(master.Handle, data), 1, "psReadXtalFtrim", False) <> PASS Then
+            RunTest(psWriteXtalFtrim(master.Handle, initial), 1, "psWriteXtalFtrim", False)
+            Exit Function
+        End If
         Log("Read Trim = " & CStr(data))
 
         ' Restore
@@ -111,10 +117,11 @@ Partial Friend Class Test_TestEngine : Inherits Test
             IncrementFailures()
         ElseIf RunTest(psWriteXtalOffset(master.Handle, offset), 1, "psWriteXtalOffset", False) <> PASS Then
         ElseIf RunTest(psReadXtalOffset(master.Handle, after), 1, "psReadXtalOffset", False) <> PASS Then
+            RunTest(psWriteXtalOffset(master.Handle, initial), 1, "psWriteXtalOffset", False)
+        ElseIf RunTest(psWriteXtalOffset(master.Handle, initial), 1, "psWriteXtalOffset", False) <> PASS Then
         ElseIf offset <> after Then
             Log("Error: offset (" & offset.ToString & ") not read as expected (" & after.ToString & ")")
             IncrementFailures()
-        ElseIf RunTest(psWriteXtalOffset(master.Handle, initial), 1, "psWriteXtalOffset", False) <> PASS Then
         Else
             TestPlanXtalOffset = PASS
         End If
@@ -134,9 +141,10 @@ Partial Friend Class Test_TestEngine : Inherits Test
 
         If RunTest(TestPlanXtal(), 1, "TestPlanXtal", False) <> PASS Then GoTo theExit
 
-        TestPlanBccmdWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        TestPlanBccmdWrapper = PASS
 
 theExit:
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanBccmdWrapper = FAIL
 
 
     End Function
@@ -149,7 +157,7 @@ theExit:
         Log(STR_SEPARATOR)
         TestPlanPSKeyWrapper = TestPlanPSKey()
 
-        TestPlanPSKeyWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanPSKeyWrapper = FAIL
 
     End Function
 
@@ -194,9 +202,9 @@ theExit:
 
         TestPlanHCIWrapper = TestPlanHCI()
 
-        TestPlanHCIWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> PASS Then TestPlanHCIWrapper = FAIL
 
-        TestPlanHCIWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanHCIWrapper = FAIL
 
     End Function
 
@@ -248,7 +256,7 @@ theExit:
         Log(STR_SEPARATOR)
         TestPlanaAudioWrapper = TestPlanAudio()
 
-        TestPlanaAudioWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanaAudioWrapper = FAIL
 
     End Function
 
@@ -308,20 +316,21 @@ theExit:
 
         Log(STR_SEPARATOR)
 
-        If RunTest(radiotestPcmLb(master.Handle, 1), 1, "radiotestPcmLb", False) <> PASS Then Exit Function
+        If RunTest(radiotestPcmLb(master.Handle, 1), 1, "radiotestPcmLb", False) <> PASS Then GoTo theExit
 
         If fwRev >= FWRevisions._383x Then
-            If RunTest(radiotestPcmLbIf(master.Handle, 1, 0), 1, "radiotestPcmLbIf(1)", False) <> PASS Then Exit Function
+            If RunTest(radiotestPcmLbIf(master.Handle, 1, 0), 1, "radiotestPcmLbIf(1)", False) <> PASS Then GoTo theExit
             If ChipHasDualPcm(master.ChipType) Then
-                If RunTest(radiotestPcmLbIf(master.Handle, 1, 1), 1, "radiotestPcmLbIf(2)", False) <> PASS Then Exit Function
+                If RunTest(radiotestPcmLbIf(master.Handle, 1, 1), 1, "radiotestPcmLbIf(2)", False) <> PASS Then GoTo theExit
             End If
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then Exit Function
-
-        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then Exit Function
+        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
 
         TestPlanPcmLb = PASS
+
+theExit:
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanPcmLb = FAIL
     End Function
 
     ''' <summary>
@@ -335,20 +344,21 @@ theExit:
 
         Log(STR_SEPARATOR)
 
-        If RunTest(radiotestPcmExtLb(master.Handle, 1), 1, "radiotestPcmExtLb", False) <> PASS Then Exit Function
+        If RunTest(radiotestPcmExtLb(master.Handle, 1), 1, "radiotestPcmExtLb", False) <> PASS Then GoTo theExit
 
         If fwRev >= FWRevisions._383x Then
-            If RunTest(radiotestPcmExtLbIf(master.Handle, 1, 0), 1, "radiotestPcmExtLbIf(1)", False) <> PASS Then Exit Function
+            If RunTest(radiotestPcmExtLbIf(master.Handle, 1, 0), 1, "radiotestPcmExtLbIf(1)", False) <> PASS Then GoTo theExit
             If ChipHasDualPcm(master.ChipType) Then
-                If RunTest(radiotestPcmExtLbIf(master.Handle, 1, 1), 1, "radiotestPcmExtLbIf(2)", False) <> PASS Then Exit Function
+                If RunTest(radiotestPcmExtLbIf(master.Handle, 1, 1), 1, "radiotestPcmExtLbIf(2)", False) <> PASS Then GoTo theExit
             End If
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then Exit Function
-
-        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then Exit Function
+        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
 
         TestPlanPcmExtLb = PASS
+
+theExit:
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanPcmExtLb = FAIL
     End Function
 
     ''' <summary>
@@ -362,20 +372,21 @@ theExit:
 
         Log(STR_SEPARATOR)
 
-        If RunTest(radiotestPcmTimingIn(master.Handle, 4, 0), 1, "radiotestPcmTimingIn", False) <> PASS Then Exit Function
+        If RunTest(radiotestPcmTimingIn(master.Handle, 4, 0), 1, "radiotestPcmTimingIn", False) <> PASS Then GoTo theExit
 
         If fwRev >= FWRevisions._383x Then
-            If RunTest(radiotestPcmTimingInIf(master.Handle, 4, 0, 0), 1, "radiotestPcmTimingInIf(1)", False) <> PASS Then Exit Function
+            If RunTest(radiotestPcmTimingInIf(master.Handle, 4, 0, 0), 1, "radiotestPcmTimingInIf(1)", False) <> PASS Then GoTo theExit
             If ChipHasDualPcm(master.ChipType) Then
-                If RunTest(radiotestPcmTimingInIf(master.Handle, 5, 0, 1), 1, "radiotestPcmTimingInIf(2)", False) <> PASS Then Exit Function
+                If RunTest(radiotestPcmTimingInIf(master.Handle, 5, 0, 1), 1, "radiotestPcmTimingInIf(2)", False) <> PASS Then GoTo theExit
             End If
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then Exit Function
-
-        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then Exit Function
+        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
 
         TestPlanPcmTimingIn = PASS
+
+theExit:
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanPcmTimingIn = FAIL
     End Function
 
 #End Region
@@ -393,9 +404,9 @@ theExit:
         Log(STR_SEPARATOR)
         TestPlanRadiotestWrapper = TestPlanRadiotest()
 
-        TestPlanRadiotestWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> PASS Then TestPlanRadiotestWrapper = FAIL
 
-        TestPlanRadiotestWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanRadiotestWrapper = FAIL
 
     End Function
 
@@ -453,9 +464,9 @@ theExit:
         Log(STR_SEPARATOR)
         TestPlanAclDataWrapper = TestPlanAclData()
 
-        TestPlanAclDataWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> PASS Then TestPlanAclDataWrapper = FAIL
 
-        TestPlanAclDataWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanAclDataWrapper = FAIL
 
     End Function
 

@@ -57,16 +57,18 @@ Partial Class Test_TestEngine
             Exit Function
         End If
 
-        ' Polls every RSSI_TIMEOUT ms. The loop only ends when the state is 3 or 4, or when a
-        ' state read fails.
+        ' Polls every RSSI_TIMEOUT ms. The loop ends when the state is 3 or 4, when a state read
+        ' fails, or after ACL_POLL_LIMIT polls.
+        Dim polls As Integer = 0
         Do
             System.Threading.Thread.Sleep(RSSI_TIMEOUT)
+            polls += 1
 
             If (RunTest(hciGetAclState(slave.Handle, state), 1, "hciGetAclState") <> 1) Then
                 Exit Function
             End If
 
-        Loop While (((state <> 3) And (state <> 4)))
+        Loop While (((state <> 3) And (state <> 4)) And polls < ACL_POLL_LIMIT)
 
         ' Read the ACL data only if the final state is "Idle"
         If (state = 3) Then
@@ -125,10 +127,10 @@ Partial Class Test_TestEngine
         TestPlanMultipleWrapper = TestPlanMultiple()
 
         'End of Test plan (the sharp eyed amongst you can see an error has been corrected here)
-        TestPlanMultipleWrapper = RunTest(CloseConnection(slave), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(slave), 1, "closeTestEngine", False) <> 1 Then TestPlanMultipleWrapper = 0
 
         'Cleanup
-        TestPlanMultipleWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanMultipleWrapper = 0
 
     End Function
 
@@ -150,7 +152,7 @@ Partial Class Test_TestEngine
         TestPlanBccmdI2CTransferWrapper = TestPlanBccmdI2CTransfer()
 
 
-        TestPlanBccmdI2CTransferWrapper = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then TestPlanBccmdI2CTransferWrapper = 0
 
     End Function
     Private Function TestPlanBccmdI2CTransfer() As Integer
@@ -240,7 +242,7 @@ Partial Class Test_TestEngine
 
                 ' Logs the first slaveaddress (8) bytes of lData.
                 For i = 0 To (slaveaddress - 1)
-                    Log("Read byte: 0x0" & lData(i))
+                    Log("Read byte: 0x" & lData(i).ToString("X2"))
                 Next
                 TestPlanBccmdI2CTransfer = 1
             End If

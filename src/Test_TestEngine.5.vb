@@ -601,10 +601,12 @@ Partial Friend Class Test_TestEngine
         End If
 
 
+        Dim polls As Integer = 0
         Do
-            ' Polls every RSSI_TIMEOUT (500 ms). There is no attempt limit: the loop ends only on
-            ' state 3 or 4 or a failed call.
+            ' Polls every RSSI_TIMEOUT (500 ms). The loop ends on state 3 or 4, a failed call, or
+            ' after ACL_POLL_LIMIT polls.
             System.Threading.Thread.Sleep(RSSI_TIMEOUT)
+            polls += 1
 
             ' ---------------- CHECK IF FILE IS BEING RECEIVED ----------------
             If RunTest(TestEngine.hciGetAclState(slave.Handle, state), 1, "hciGetAclState", False) <> 1 Then
@@ -619,7 +621,7 @@ Partial Friend Class Test_TestEngine
             Log("Bytes read = " & LostBytes)
 
         Loop While (state <> 3) And _
-                   (state <> 4)
+                   (state <> 4) And polls < ACL_POLL_LIMIT
 
         ' ---------------- IS FILE TRANSMISSION DONE ----------------
         If (state = 3) Then

@@ -300,9 +300,9 @@ Partial Friend Class Test_TestEngine
         returnValue = RunTest(TestPlanFmRx, 1, "TestPlanFmRx", False)
 
         ' This step runs whatever TestPlanFmRx returned, so the connection opened above is closed
-        ' even when the plan fails. The value returned is the close step's result, which replaces
-        ' the plan's result held in returnValue.
-        returnValue = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        ' even when the plan fails. A failed close fails the plan; a passed one keeps the plan's
+        ' result held in returnValue.
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then returnValue = 0
         Return returnValue
 
     End Function
@@ -504,7 +504,7 @@ Partial Friend Class Test_TestEngine
     End Function
     ''' <summary>
     ''' Uses the same open, run and close order as TestPlanBccmdFMWrapper, with TestPlanFmTx as the
-    ''' plan, and returns the close step's result.
+    ''' plan, and returns the plan's result, or a failure when the close fails.
     ''' </summary>
     Public Function TestPlanBccmdFMTxWrapper() As Integer
         Dim returnValue As Integer = 0
@@ -515,7 +515,7 @@ Partial Friend Class Test_TestEngine
 
         returnValue = RunTest(TestPlanFmTx, 1, "TestPlanFmTx", False)
 
-        returnValue = RunTest(CloseConnection(master), 1, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> 1 Then returnValue = 0
         Return returnValue
 
     End Function

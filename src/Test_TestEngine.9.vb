@@ -96,7 +96,7 @@ ExitFunction:
         retVal = RunTest(TestPlanVMLoop, TestContinueIfFail, "TestPlanVMLoop", False)
         ' Close runs whatever the plan returned, so the connection opened above is released after
         ' a failed plan as well as a passed one.
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
         ExitFunction:
         TestPlanVMLoopWrapper = retVal
     End Function
@@ -148,7 +148,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanVMPrint, TestContinueIfFail, "TestPlanVMPrint", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanVMPrintWrapper = retVal
     End Function
@@ -224,7 +224,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanLedsLegacy, TestContinueIfFail, "TestPlanLedsLegacy", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanLedsLegacyWrapper = retVal
     End Function
@@ -284,7 +284,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanLeds, TestContinueIfFail, "TestPlanLeds", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanLedsWrapper = retVal
     End Function
@@ -347,7 +347,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanAuxDac, TestContinueIfFail, "TestPlanAuxDac", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanAuxDacWrapper = retVal
     End Function
@@ -396,7 +396,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanMicBias, TestContinueIfFail, "TestPlanMicBias", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanMicBiasWrapper = retVal
     End Function
@@ -485,7 +485,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanDirectChargerPsuTrim, TestContinueIfFail, "TestPlanDirectChargerPsuTrim", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanDirectChargerPsuTrimWrapper = retVal
     End Function
@@ -519,7 +519,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanBC5MMReadBattVolts, TestContinueIfFail, "TestPlanBC5MMReadBattVolts", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanBC5MMReadBattVoltsWrapper = retVal
     End Function
@@ -550,7 +550,7 @@ ExitFunction:
         Dim retVal As Integer = TestFail
         If (RunTest(NewConnection(master), TestContinueIfFail, "initTestEngine", False) <> TestPass) Then GoTo ExitFunction
         retVal = RunTest(TestPlanWarmReset, TestContinueIfFail, "TestPlanWarmReset", False)
-        retVal = RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False)
+        If RunTest(CloseConnection(master), TestContinueIfFail, "closeTestEngine", False) <> TestPass Then retVal = TestFail
 ExitFunction:
         TestPlanWarmResetWrapper = retVal
     End Function

@@ -60,6 +60,8 @@ Partial Friend Class Test_TestEngine
     Private Const RSSI_MAX_SAMPLE_SIZE As Integer = 100
     Private Const RSSI_SAMPLE_SIZE As UInt16 = 10
     Private Const RSSI_TIMEOUT As Integer = 500
+    ' An ACL transfer that has not ended after this many polls (two minutes) has stalled
+    Private Const ACL_POLL_LIMIT As Integer = 240
 
     Private Const RESET_USB_TIMEOUT As Integer = 5000
 

@@ -113,11 +113,17 @@ Public Class TestEngineLinkTests
     End Sub
 
     ''' <summary>
-    ''' Key set, lock taking effect at the reset over SPI, spiunlock.exe unlocking the board with the key file.
+    ''' Key set, lock taking effect at the reset over SPI, spiunlock.exe unlocking the board with the key file; the
+    ''' program's current folder is not its own.
     ''' </summary>
     <Fact>
     Public Sub SpiLock()
-        Assert.Contains("Spi lock status is locked and customer key is set", RunSpi("TestPlanSpiLock", 0))
+        Environment.CurrentDirectory = Path.GetTempPath()
+        Try
+            Assert.Contains("Spi lock status is locked and customer key is set", RunSpi("TestPlanSpiLock", 0))
+        Finally
+            Environment.CurrentDirectory = BinFolder
+        End Try
         Dim board As String = File.ReadAllText(HardwareFile)
         Assert.Contains("spikey = 123456789abcdef00fedcba987654321", board)
         Assert.Contains("spilocked = 0", board)
@@ -132,6 +138,20 @@ Public Class TestEngineLinkTests
     <Fact>
     Public Sub SpiUnlockNonLockableChip()
         RunSpi("TestPlanSpiUnlockNonLockableChip", 1)
+    End Sub
+
+    ''' <summary>
+    ''' The slave is out of radio range: the plan fails, though both boards close cleanly.
+    ''' </summary>
+    <Theory>
+    <InlineData("TestPlanMultiple")>
+    <InlineData("TestPlanHCI")>
+    <InlineData("TestPlanAclData")>
+    Public Sub APlanFailsWhenTheSlaveIsOutOfRange(ByVal plan As String)
+        EditHardware("[slave]", "[slave]" & vbLf & "range = 0")
+        Dim log As String = RunPlan("TestEngine", plan, "BCSP", "/dev/ttyUSB0", "H4", "/dev/ttyUSB1")
+        Assert.DoesNotContain("closeTestEngine: FAILED", log)
+        Assert.Contains("* PLAN " & plan & " FAILED", log)
     End Sub
 
     <Fact>

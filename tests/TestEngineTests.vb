@@ -16,7 +16,7 @@ Public Class TestEngineTests
     End Function
 
     ''' <summary>
-    ''' The plan passes with no failure counted (most wrappers report the close result as the plan's).
+    ''' The plan passes with no failure counted.
     ''' </summary>
     Private Shared Sub Passes(ByVal plan As String, ByVal port As String, Optional ByVal conn As String = "SPI")
         Dim log As String = Run(plan, port, conn)
@@ -201,6 +201,33 @@ Public Class TestEngineTests
         Assert.Contains("ERROR: Chip type not supported for this test plan", log)
         Assert.Contains("TestPlanBC5MMReadBattVolts: FAILED", log)
         Assert.Contains("WITH A TOTAL OF 2 FAILURE(S)", log)
+        Assert.Contains("* PLAN TestPlanBC5MMReadBattVolts FAILED", log)
+    End Sub
+
+    ''' <summary>
+    ''' A plan that fails on its board is reported failed, though the connection then closes cleanly: the I2C
+    ''' transfer on a board with nothing on its I2C bus, the cap-sense calibration on one without pads, the clock
+    ''' routing on a BC7MM.
+    ''' </summary>
+    <Theory>
+    <InlineData("TestPlanBccmdI2CTransfer", "20")>
+    <InlineData("TestPlanCapSenseCalibrate", "21")>
+    <InlineData("TestPlanBccmdRouteClock", "20")>
+    Public Sub APlanThatFailsIsReportedFailed(ByVal plan As String, ByVal port As String)
+        Dim log As String = Run(plan, port)
+        Assert.Contains("closeTestEngine: PASSED", log)
+        Assert.Contains("* PLAN " & plan & " FAILED", log)
+    End Sub
+
+    ''' <summary>
+    ''' The VM loop plan on a board whose VM runs the licence check application, which sends nothing back.
+    ''' </summary>
+    <Fact>
+    Public Sub VMLoopOnAnotherApplicationFails()
+        EditHardware("vmapp = loopback", "vmapp = cvc")
+        Dim log As String = Run("TestPlanVMLoop", "/dev/ttyS0", "BCSP")
+        Assert.Contains("closeTestEngine: PASSED", log)
+        Assert.Contains("* PLAN TestPlanVMLoop FAILED", log)
     End Sub
 
 End Class
