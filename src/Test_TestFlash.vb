@@ -425,11 +425,11 @@ failed:
 
         For Each tf In Interfaces()
             If Me.RunTest(Me.Open(tf), 0, "Init", False) <> TP_PASS Then GoTo failed
-            If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
 
             ' Leaving the Try with GoTo still runs the Finally, so the device is closed and the
-            ' reset prompt shown when the erase fails too.
+            ' reset prompt shown when setting the flash type or the erase fails too.
             Try
+                If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
                 If Me.RunTest(tf.FlashErase(), 0, "Erase", False) <> TP_PASS Then GoTo failed
             Finally
                 tf.Close()
@@ -512,9 +512,9 @@ failed:
 
         For Each tf In Interfaces()
             If Me.RunTest(Me.Open(tf), 0, "Init", False) <> TP_PASS Then GoTo failed
-            If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
 
             Try
+                If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
                 If Me.RunTest(tf.ReadProgramFiles(DetermineTestFile(type)), 0, "ReadProgramFiles", False) <> TP_PASS Then GoTo failed
                 If TestFlashProgramAndWait(tf) <> 1 Then GoTo failed
                 If Me.RunTest(tf.ResetAndStart(), 0, "ResetAndStart", False) <> TP_PASS Then GoTo failed
@@ -620,11 +620,11 @@ failed:
 
         If Me.RunTest(Me.Open(New TestFlash_Legacy_Interface), 0, "flInit", False) <> TP_PASS Then Return result
 
-        If chipFamily = ChipFamilies.uEnergy Then
-            If Me.RunTest(TestFlash.flSetFlashType(1), 0, "flSetFlashType", False) <> TP_PASS Then GoTo failed
-        End If
-
         Try
+            If chipFamily = ChipFamilies.uEnergy Then
+                If Me.RunTest(TestFlash.flSetFlashType(1), 0, "flSetFlashType", False) <> TP_PASS Then GoTo failed
+            End If
+
             If Me.RunTest(TestFlash.flReadProgramFiles(DetermineTestFile(0)), 0, "flReadProgramFiles", False) <> TP_PASS Then GoTo failed
             result = TestFlashGangSpawnMain(3)
         Finally
@@ -665,9 +665,9 @@ failed:
         Dim tf As TestFlash_Legacy_Interface = New TestFlash_Legacy_Interface
 
         If Me.RunTest(Me.Open(tf), 0, "flInit", False) <> TP_PASS Then Return result
-        If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
 
         Try
+            If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
             If Me.RunTest(TestFlash.flReadProgramFiles(DetermineTestFile(type)), 0, "flReadProgramFiles", False) <> TP_PASS Then GoTo failed
             result = TestFlashGangSpawnMain(0)
         Finally
@@ -900,7 +900,7 @@ failed:
 
         ' write and read back the BDADDR and check it is OK
         TestFlash.set_stores(PS_STORES_IFR)
-        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rpKey(0), PS_MAX_DATA, id), 1, "read_ps", False) <> TP_PASS) Then Return TP_FAIL
+        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rpKey(0), PS_MAX_DATA, id), 1, "read_ps", False) <> TP_PASS) Then GoTo failed
 
         ' Writes go only to store I, while the readback below reads I, F and R together.
         TestFlash.set_stores(PS_STORES_I)
@@ -916,10 +916,10 @@ failed:
         Next
 
         ' Only the first 4 words of wpKey are written.
-        If (Me.RunTest(TestFlash.write_ps_verify(PSKEY_BDADDR, wpKey(0), 4), 1, "write_ps_verify", False) <> TP_PASS) Then Return TP_FAIL
+        If (Me.RunTest(TestFlash.write_ps_verify(PSKEY_BDADDR, wpKey(0), 4), 1, "write_ps_verify", False) <> TP_PASS) Then GoTo failed
 
         TestFlash.set_stores(PS_STORES_IFR)
-        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rdValue(0), PS_MAX_DATA, id), 1, "read_ps", False) <> TP_PASS) Then Return TP_FAIL
+        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rdValue(0), PS_MAX_DATA, id), 1, "read_ps", False) <> TP_PASS) Then GoTo failed
         I = 0
         ' The loop runs at least once and compares id words, the length read_ps reported. wpKey
         ' entries past index 3 stay 0.
@@ -930,23 +930,23 @@ failed:
             If (rdValue(I) <> wpKey(I)) Then
                 Me.Log("ERROR: Data mismatch")
                 Me.IncrementFailures()
-                Return TP_FAIL
+                GoTo failed
             End If
             I = I + 1
         Loop While I < id
 
         TestFlash.set_stores(PS_STORES_I)
         ' Writes back the BDADDR captured in rpKey before the random write.
-        If (Me.RunTest(TestFlash.write_ps(PSKEY_BDADDR, rpKey(0), 4), 1, "write_ps", False) <> TP_PASS) Then Return TP_FAIL
+        If (Me.RunTest(TestFlash.write_ps(PSKEY_BDADDR, rpKey(0), 4), 1, "write_ps", False) <> TP_PASS) Then GoTo failed
 
-        If (Me.RunTest(TestFlash.clear_ps(PSKEY_USR0), 1, "clear_ps", False) <> TP_PASS) Then Return TP_FAIL
+        If (Me.RunTest(TestFlash.clear_ps(PSKEY_USR0), 1, "clear_ps", False) <> TP_PASS) Then GoTo failed
 
         ' After clear_ps, the read of PSKEY_USR0 is expected to return 0, not the 1 the other PS
         ' calls return on success.
-        If (Me.RunTest(TestFlash.read_ps(PSKEY_USR0, rdValue(0), PS_MAX_DATA, id), 0, "read_ps", False) <> TP_PASS) Then Return TP_FAIL
+        If (Me.RunTest(TestFlash.read_ps(PSKEY_USR0, rdValue(0), PS_MAX_DATA, id), 0, "read_ps", False) <> TP_PASS) Then GoTo failed
 
         rdValue(0) = 1
-        If (Me.RunTest(TestFlash.write_ps_verify(PSKEY_AMUX_AIO1, rdValue(0), 1), 0, "write_ps_verify", False) <> TP_PASS) Then Return TP_FAIL
+        If (Me.RunTest(TestFlash.write_ps_verify(PSKEY_AMUX_AIO1, rdValue(0), 1), 0, "write_ps_verify", False) <> TP_PASS) Then GoTo failed
 
         If (Me.RunTest(TestFlash.close_ps(), 1, "close_ps", False) <> TP_PASS) Then Return TP_FAIL
 
@@ -954,6 +954,10 @@ failed:
         result = TP_PASS
 
         Return result
+failed:
+        ' A failed step after open_ps still closes the PS session.
+        TestFlash.close_ps()
+        Return TP_FAIL
     End Function
 
     Private Function TestFlashProgramAndWait(ByVal tf As TestFlash_Interface) As Integer
@@ -1033,9 +1037,8 @@ failed:
         tf = New TestFlash_Legacy_Interface()
         If Me.RunTest(Me.Open(tf), 0, "flInit", False) <> TP_PASS Then Return result
 
-        If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
-
         Try
+            If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
 
             If Me.RunTest(tf.FlashErase(), 0, "flErase", False) <> TP_PASS Then GoTo failed
             If Me.RunTest(tf.ReadProgramFiles(DetermineTestFile(type)), 0, "flReadProgramFiles", False) <> TP_PASS Then GoTo failed
@@ -1056,9 +1059,8 @@ failed:
         gtf = New TestFlash_Multi_Interface
         If Me.RunTest(Me.Open(gtf), 0, "flmInit", False) <> TP_PASS Then GoTo failed
 
-        If Me.RunTest(gtf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
-
         Try
+            If Me.RunTest(gtf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
             If Me.RunTest(gtf.FlashErase(), 0, "flmErase", False) <> TP_PASS Then GoTo failed
             If Me.RunTest(gtf.ReadProgramFiles(DetermineTestFile(type)), 0, "flmReadProgramFiles", False) <> TP_PASS Then GoTo failed
             ' The multi API reports the same mismatch another way: flmVerifyBlock returns
@@ -1113,9 +1115,12 @@ failed:
 
         For Each tf In Interfaces()
             If Me.RunTest(Me.Open(tf), 0, "Init", False) <> TP_PASS Then GoTo failed
-            If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
-
             ' There is no Try here, so the device is closed before jumping.
+            If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then
+                tf.Close()
+                GoTo failed
+            End If
+
             If Me.RunTest(tf.GetFlashInfo(sectors, size, manID, devID), 0, "GetFlashInfo", False) <> TP_PASS Then
                 tf.Close()
                 GoTo failed
