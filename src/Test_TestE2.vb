@@ -572,8 +572,10 @@ Friend Class Test_TestE2
         detstatus = RunTE2TestNoClose(devT, expectedPassFail, "te2FillBroad")
 
         If (broadcastMask = 0 AndAlso Not CheckForDetectedDevices(expectedMask)) Then
+            te2Close()
             Return status
         ElseIf CheckForFailedDevices(expectedMask) Then
+            te2Close()
             Return status
         ElseIf detstatus <> TEST_PASSED Then
             te2Close()
@@ -583,8 +585,10 @@ Friend Class Test_TestE2
         devT = te2ProgramBroad(GetTestFilePath("_prog"), broadcastMask, 1)
         detstatus = RunTE2TestNoClose(devT, expectedPassFail, "te2ProgramBroad")
         If (broadcastMask = 0 AndAlso Not CheckForDetectedDevices(expectedMask)) Then
+            te2Close()
             Return status
         ElseIf CheckForFailedDevices(expectedMask) Then
+            te2Close()
             Return status
         ElseIf detstatus <> TEST_PASSED Then
             te2Close()
@@ -1041,11 +1045,13 @@ Friend Class Test_TestE2
             ' succeed too, after the first has already unlocked the device.
             Return status
         End If
+        te2Close()
 
         ' Correct key should succeed on a second unlock
         If (RunTE2Test(Init(device), 0, "te2OpenSpiUnlock") <> TEST_PASSED) Then
             Return status
         End If
+        te2Close()
 
         status = TEST_PASSED
         Return status
