@@ -199,8 +199,8 @@ Friend MustInherit Class Test
     ''' <returns>PASS or FAIL</returns>
     ''' <remarks>If both files are identical, PASS is returned.</remarks>
     Protected Function FilesMatch(ByVal File1 As String, ByVal File2 As String) As Int32
-        Dim FileStream1 As System.IO.FileStream
-        Dim FileStream2 As System.IO.FileStream
+        Dim FileStream1 As System.IO.FileStream = Nothing
+        Dim FileStream2 As System.IO.FileStream = Nothing
         Dim Reader1 As System.IO.BinaryReader
         Dim Reader2 As System.IO.BinaryReader
         Dim len1, len2 As Long
@@ -209,29 +209,35 @@ Friend MustInherit Class Test
 
         FilesMatch = PASS
 
-        FileStream1 = New System.IO.FileStream(File1, IO.FileMode.Open, IO.FileAccess.Read)
-        FileStream2 = New System.IO.FileStream(File2, IO.FileMode.Open, IO.FileAccess.Read)
-        Reader1 = New System.IO.BinaryReader(FileStream1)
-        Reader2 = New System.IO.BinaryReader(FileStream2)
-        len1 = FileLen(File1)
-        len2 = FileLen(File2)
+        ' The Finally closes whichever file is open when a later open or read throws.
+        Try
+            FileStream1 = New System.IO.FileStream(File1, IO.FileMode.Open, IO.FileAccess.Read)
+            FileStream2 = New System.IO.FileStream(File2, IO.FileMode.Open, IO.FileAccess.Read)
+            Reader1 = New System.IO.BinaryReader(FileStream1)
+            Reader2 = New System.IO.BinaryReader(FileStream2)
+            len1 = FileLen(File1)
+            len2 = FileLen(File2)
 
-        'If different length, the files don't match
-        If len1 <> len2 Then
-            FilesMatch = FAIL
-        Else
-            b1 = Reader1.ReadBytes(len1)
-            b2 = Reader2.ReadBytes(len2)
-            For i = 0 To len1 - 1
-                'If not equal, the files don't match
-                If b1(i) <> b2(i) Then
-                    FilesMatch = FAIL
-                End If
-            Next
-        End If
+            'If different length, the files don't match
+            If len1 <> len2 Then
+                FilesMatch = FAIL
+            Else
+                b1 = Reader1.ReadBytes(len1)
+                b2 = Reader2.ReadBytes(len2)
+                For i = 0 To len1 - 1
+                    'If not equal, the files don't match
+                    If b1(i) <> b2(i) Then
+                        FilesMatch = FAIL
+                    End If
+                Next
+            End If
 
-        Reader1.Close()
-        Reader2.Close()
+            Reader1.Close()
+            Reader2.Close()
+        Finally
+            If FileStream1 IsNot Nothing Then FileStream1.Close()
+            If FileStream2 IsNot Nothing Then FileStream2.Close()
+        End Try
     End Function
 
     ''' <summary>

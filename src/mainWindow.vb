@@ -234,7 +234,8 @@ Friend Class MainWindow
 
 			logFile.Write("ATTEMPT " & attemptCount & "/" & tot & vbCrLf)
 
-			DefInstance.TestStatus.Text = attemptCount & "/" & tot
+			' The status label belongs to the UI thread, so it is set there.
+			DefInstance.Invoke(New MethodInvoker(Sub() DefInstance.TestStatus.Text = attemptCount & "/" & tot))
 
 			' Run current test
 			Dim timeNow As Integer = Environment.TickCount
@@ -342,6 +343,12 @@ Friend Class MainWindow
 	Private Sub MainWindow_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
         Dim rk As RegistryKey
 
+		' A run still going is aborted as Stop aborts it, before the log it writes to is closed.
+		If (Not testThread Is Nothing AndAlso testThread.IsAlive) Then
+			testThread.Abort()
+			currentTestObj.Close()
+		End If
+
 		If logFile IsNot Nothing Then logFile.Close()
 
         'save the path to our tested builds from the user's point of view - ie relative or absolute they will know what it is but
@@ -363,7 +370,10 @@ Friend Class MainWindow
 		' path.
 		If e.Button.Text = "Run" Then
 			' Check we've got everything before we hit the run button
-			If DefInstance.ConnMaster.Text <> "NONE" AndAlso (DefInstance.ConnMaster.SelectedIndex < 0 OrElse DefInstance.MasterPortCombo.SelectedIndex < 0) Then
+			If (Not testThread Is Nothing AndAlso testThread.IsAlive) Then
+				' The running plan keeps its thread, test object and settings until it ends or Stop ends it.
+				Log("ERROR: Tests are already running")
+			ElseIf DefInstance.ConnMaster.Text <> "NONE" AndAlso (DefInstance.ConnMaster.SelectedIndex < 0 OrElse DefInstance.MasterPortCombo.SelectedIndex < 0) Then
 				Log("ERROR: Required transports are not defined")
 			ElseIf DefInstance.ConnSlave.Text = "NONE" OrElse (DefInstance.ConnSlave.SelectedIndex >= 0 AndAlso DefInstance.SlavePortCombo.SelectedIndex >= 0) Then
 				testCfg.Name = testPlans.Item(TestPlanSelector.SelectedIndex).Name

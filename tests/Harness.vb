@@ -75,6 +75,13 @@ Friend Module Harness
         Return text
     End Function
 
+    Public Sub WaitForLog(ByVal text As String)
+        For i As Integer = 1 To 600
+            If LogText().Contains(text) Then Return
+            Thread.Sleep(100)
+        Next
+    End Sub
+
     Public Sub SelectDll(ByVal dll As String)
         OnUi(Sub() Window().DllSel.SelectedItem = dll)
     End Sub
@@ -99,14 +106,15 @@ Friend Module Harness
 
     ''' <summary>
     ''' Sets up a run in the window as a user would, presses Run and waits for the run to end. Message boxes the
-    ''' plan shows are handed to answer (True for OK or Yes); the window's log is returned.
+    ''' plan shows are handed to answer (True for OK or Yes); the window's log is returned. With wait False it returns
+    ''' once Run is pressed.
     ''' </summary>
     Public Function RunPlan(ByVal dll As String, ByVal plan As String, Optional ByVal master As String = "NONE", _
             Optional ByVal masterPort As String = Nothing, Optional ByVal slave As String = "NONE", _
             Optional ByVal slavePort As String = Nothing, Optional ByVal option1 As String = Nothing, _
             Optional ByVal eeSize As String = Nothing, Optional ByVal unlockKey As String = Nothing, _
             Optional ByVal runs As Integer = 1, Optional ByVal answer As Func(Of String, Boolean) = Nothing, _
-            Optional ByVal timeoutSeconds As Integer = 120) As String
+            Optional ByVal timeoutSeconds As Integer = 120, Optional ByVal wait As Boolean = True) As String
         Dim w As MainWindow = Window()
         OnUi(Sub()
                  ' Chosen again, so that the port lists show the hardware as it is now.
@@ -125,6 +133,7 @@ Friend Module Harness
                  FolderBox().Text = TestFilesFolder
              End Sub)
         Press(w.RunTests)
+        If Not wait Then Return Nothing
         Dim testThread As FieldInfo = GetType(MainWindow).GetField("testThread", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim deadline As Date = Now.AddSeconds(timeoutSeconds)
         Thread.Sleep(200)

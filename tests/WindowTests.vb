@@ -56,11 +56,21 @@ Public Class WindowTests
         OnUi(Sub() Assert.Equal("Select a DLL...", Window().DllSel.Text))
     End Sub
 
+    ''' <summary>
+    ''' The status shows the attempt, set on the window's own thread: the check for controls touched from another
+    ''' thread is on.
+    ''' </summary>
     <Fact>
     Public Sub VersionPlanRunsTheNumberOfTimesGiven()
-        Dim log As String = RunPlan("TestFlash", "TestFlashVersion", runs:=2)
-        Assert.Contains("ATTEMPT 2/2", log)
-        Assert.Contains("* 2 of 2 TESTS COMPLETED WITH A TOTAL OF 0 FAILURE(S)", log)
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            Dim log As String = RunPlan("TestFlash", "TestFlashVersion", runs:=2)
+            Assert.Contains("ATTEMPT 2/2", log)
+            Assert.Contains("* 2 of 2 TESTS COMPLETED WITH A TOTAL OF 0 FAILURE(S)", log)
+            OnUi(Sub() Assert.Equal("2/2", Window().TestStatus.Text))
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = False
+        End Try
     End Sub
 
     <Fact>
@@ -93,6 +103,34 @@ Public Class WindowTests
         Dim log As String = LogText()
         Assert.Contains("* TESTS ABORTED *", log)
         Assert.DoesNotContain("TESTS COMPLETED", log)
+    End Sub
+
+    ''' <summary>
+    ''' Run pressed again while a plan runs is refused; the running plan goes on to its end.
+    ''' </summary>
+    <Fact>
+    Public Sub RunDuringARunIsRefused()
+        Dim user As New Thread(Sub()
+                                   WaitForLog("ATTEMPT 1/2")
+                                   Press(Window().RunTests)
+                               End Sub)
+        user.Start()
+        Dim log As String = RunPlan("TestEngine", "TestPlanMultiple", "BCSP", "/dev/ttyUSB0", "H4", "/dev/ttyUSB1", runs:=2)
+        user.Join()
+        Assert.Contains("ERROR: Tests are already running", log)
+        Assert.Contains("* 2 of 2 TESTS COMPLETED WITH A TOTAL OF 0 FAILURE(S)", log)
+    End Sub
+
+    ''' <summary>
+    ''' File > Exit while a plan runs aborts the run, so the program ends.
+    ''' </summary>
+    <Fact>
+    Public Sub ExitDuringARunAbortsIt()
+        RunPlan("TestEngine", "TestPlanMultiple", "BCSP", "/dev/ttyUSB0", "H4", "/dev/ttyUSB1", runs:=5, wait:=False)
+        Dim run As Thread = CType(GetType(MainWindow).GetField("testThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Window()), Thread)
+        WaitForLog("ATTEMPT 1/5")
+        ExitProgram()
+        Assert.True(run.Join(10000))
     End Sub
 
     <Fact>
