@@ -101,10 +101,7 @@ Public Class TestEngineLinkTests
     <Fact>
     Public Sub BccmdFail()
         Dim user As New Thread(Sub()
-                                   For i As Integer = 1 To 300
-                                       If LogText().Contains("Please remove the SPI connection now") Then Exit For
-                                       Thread.Sleep(200)
-                                   Next
+                                   WaitForLog("Please remove the SPI connection now")
                                    EditHardware("[master]", "[master]" & vbLf & "spicable = 0")
                                End Sub)
         user.Start()
