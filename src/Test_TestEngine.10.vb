@@ -26,10 +26,10 @@ Partial Class Test_TestEngine
 
         ' A result of 0 leads to writing 26000. xtalChanged records this, so the crystal value is
         ' checked after the reset only when this plan set it.
-        If psRead(master.Handle, PSKEY_XTAL_FREQ, 15, 1, readVal, psLayer) = 0 Then
+        If psRead(master.Handle, PSKEY_XTAL_FREQ, PS_STORES_TIFR, 1, readVal, psLayer) = 0 Then
             xtalChanged = True
             readVal(0) = 26000
-            If RunTest(psWrite(master.Handle, PSKEY_XTAL_FREQ, 8, 1, readVal), 1, "psWrite", False) <> 1 Then
+            If RunTest(psWrite(master.Handle, PSKEY_XTAL_FREQ, PS_STORES_T, 1, readVal), 1, "psWrite", False) <> 1 Then
                 Exit Function
             End If
             Log("Wrote PSKEY_XTAL_FREQ value = " & CStr(26000) + " to RAM layer")
@@ -37,8 +37,8 @@ Partial Class Test_TestEngine
 
         ' Any existing copy of the key is cleared first, so the value read after the reset can
         ' only come from the write below.
-        If psRead(master.Handle, PSKEY_USR0, 11, 1, readVal, psLayer) = 1 Then
-            If RunTest(psClear(master.Handle, PSKEY_USR0, 11), 1, "psClear", False) <> 1 Then
+        If psRead(master.Handle, PSKEY_USR0, PS_STORES_TIF, 1, readVal, psLayer) = 1 Then
+            If RunTest(psClear(master.Handle, PSKEY_USR0, PS_STORES_TIF), 1, "psClear", False) <> 1 Then
                 Exit Function
             End If
             Log("Cleared PSKEY_USR0")
@@ -47,19 +47,19 @@ Partial Class Test_TestEngine
         ' &H1234 is logged as 4660, since CStr formats in decimal.
         pskeyUsr0Written = &H1234
         readVal(0) = pskeyUsr0Written
-        If RunTest(psWrite(master.Handle, PSKEY_USR0, 8, 1, readVal), 1, "psWrite", False) <> 1 Then
+        If RunTest(psWrite(master.Handle, PSKEY_USR0, PS_STORES_T, 1, readVal), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
         Log("Wrote PSKEY_USR0 value = " & CStr(pskeyUsr0Written) + " to RAM layer")
 
         Thread.Sleep(2000)
-        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then
+        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then
             Exit Function
         End If
 
         ' The values were written to the RAM layer; this read after the warm reset is what shows
         ' they survived it.
-        If RunTest(psRead(master.Handle, PSKEY_USR0, 8, 1, readVal, psLayer), 1, "psRead", False) <> 1 Then
+        If RunTest(psRead(master.Handle, PSKEY_USR0, PS_STORES_T, 1, readVal, psLayer), 1, "psRead", False) <> 1 Then
             Log("Error: PSKEY_USR0 did not persist")
             Exit Function
         Else
@@ -73,7 +73,7 @@ Partial Class Test_TestEngine
         End If
 
         If xtalChanged Then
-            If RunTest(psRead(master.Handle, PSKEY_XTAL_FREQ, 8, 1, readVal, psLayer), 1, "psRead", False) <> 1 Then
+            If RunTest(psRead(master.Handle, PSKEY_XTAL_FREQ, PS_STORES_T, 1, readVal, psLayer), 1, "psRead", False) <> 1 Then
                 Log("Error: PSKEY_XTAL_FREQ did not persist")
                 Exit Function
             End If
@@ -113,14 +113,14 @@ Partial Class Test_TestEngine
         Dim writeVal(2) As UInt16
         writeVal(0) = 123
         writeVal(1) = 456
-        If RunTest(psWrite(master.Handle, PSKEY_USR0, 1, 2, writeVal), 1, "psWrite", False) <> 1 Then
+        If RunTest(psWrite(master.Handle, PSKEY_USR0, PS_STORES_I, 2, writeVal), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
 
         ' Read it
         Dim readVal(2) As UInt16
         Dim psLayer As UInt16
-        If RunTest(psRead(master.Handle, PSKEY_USR0, 7, 2, readVal, psLayer), 1, "psRead", False) <> 1 Then
+        If RunTest(psRead(master.Handle, PSKEY_USR0, PS_STORES_IFR, 2, readVal, psLayer), 1, "psRead", False) <> 1 Then
             Exit Function
         End If
 
@@ -133,7 +133,7 @@ Partial Class Test_TestEngine
         End If
 
         ' Cold Reset
-        If RunTestBccmd(master.Handle, bccmdSetColdReset(master.Handle, 5000), 1, "bccmdSetColdReset") <> 1 Then
+        If RunTestBccmd(master.Handle, bccmdSetColdReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then
             Exit Function
         End If
 
@@ -164,13 +164,13 @@ Partial Class Test_TestEngine
         Dim pskeyNotAllowed(1) As UInt16
         pskeyNotAllowed(0) = 0
         ' The warm reset below follows this write, so the inquiry runs on a chip restarted with
-        ' key 972 set to 0.
-        If RunTest(psWrite(master.Handle, 972, 1, 1, pskeyNotAllowed), 1, "psWrite", False) <> 1 Then
+        ' PSKEY_ONCHIP_HCI_CLIENT set to 0.
+        If RunTest(psWrite(master.Handle, PSKEY_ONCHIP_HCI_CLIENT, PS_STORES_I, 1, pskeyNotAllowed), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
 
         ' Warm Reset
-        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then
+        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then
             Exit Function
         End If
 
@@ -416,7 +416,7 @@ Partial Class Test_TestEngine
         If RunTest(psWriteBdAddr(master.Handle, lap, uap, nap), 1, "psWriteBdAddr", False) <> 1 Then
             GoTo restore
         End If
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> 1 Then
             GoTo restore
         End If
         Thread.Sleep(2000)
@@ -455,7 +455,7 @@ Partial Class Test_TestEngine
             GoTo restore
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> 1 Then
             GoTo restore
         End If
         Thread.Sleep(2000)
@@ -482,7 +482,7 @@ Partial Class Test_TestEngine
         If RunTest(psWriteBdAddr(master.Handle, lap, uap, nap), 1, "psWriteBdAddr", False) <> 1 Then
             GoTo restore
         End If
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> 1 Then
             GoTo restore
         End If
         Thread.Sleep(2000)
@@ -521,7 +521,7 @@ Partial Class Test_TestEngine
             GoTo restore
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> 1 Then
             GoTo restore
         End If
         Thread.Sleep(2000)
@@ -551,7 +551,7 @@ Partial Class Test_TestEngine
             GoTo restore
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> 1 Then
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> 1 Then
             GoTo restore
         End If
         Thread.Sleep(2000)

@@ -86,13 +86,13 @@ Partial Friend Class Test_TestEngine
         mapping(0) = 63
         'Set the PSKEY to have charger trims activated.
         'Result PSKEY's value must match the input value exactly
-        If Not Me.RunTest(psWriteVerify(master.Handle, 9649, 1, 1, mapping), SUPPRESS_OK, "psWriteVerify", False) = PASSED Then Exit Function
+        If Not Me.RunTest(psWriteVerify(master.Handle, PSKEY_CAP_SENSE_CALIBRATE, PS_STORES_I, 1, mapping), SUPPRESS_OK, "psWriteVerify", False) = PASSED Then Exit Function
 
         ' Force reset to allow calibration to run (current build only calibrates on PS change or reset/power-up)
         If Not Me.RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), SUPPRESS_OK, "bccmdSetWarmReset") = PASSED Then Exit Function
 
         ' Intial BLuecore test program only runs CapSense calibrate once; it should store calibration data in PS
-        If Not Me.RunTest(psRead(master.Handle, 9651, 7, 6, mapping, readThings), SUPPRESS_OK, "psRead", False) = PASSED Then Exit Function
+        If Not Me.RunTest(psRead(master.Handle, PSKEY_CAP_SENSE_PRELOAD, PS_STORES_IFR, 6, mapping, readThings), SUPPRESS_OK, "psRead", False) = PASSED Then Exit Function
         ' Exactly six entries must come back, one per pad; any other count fails before a pad is
         ' checked.
         If Not readThings = 6 Then

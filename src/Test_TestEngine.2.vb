@@ -54,7 +54,7 @@ Partial Friend Class Test_TestEngine
         ' that address with no inquiry.
         If RunTest(psReadBdAddr(slave.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap), 1, "psReadBdAddr", False) <> 1 Then GoTo exit_function 'get slave BDADDR
         If RunTest(hciSlave(slave.Handle), 1, "hciSlave", False) <> 1 Then GoTo exit_function
-        If RunTest(hciCreateConnectionNoInquiry(master.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap, &HCC18, 1, 0, slave.ClockOffset, 1, aclConn0), 1, "hciCreateConnectionNoInquiry", False) <> 1 Then GoTo exit_function
+        If RunTest(hciCreateConnectionNoInquiry(master.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap, HCI_ALL_ACL_PKTS, 1, 0, slave.ClockOffset, 1, aclConn0), 1, "hciCreateConnectionNoInquiry", False) <> 1 Then GoTo exit_function
         ' The channel map read back from the link is only logged below. The plan passes once every
         ' command has succeeded.
         If RunTest(hciReadAfhChannelMap(master.Handle, aclConn0, mode, readMap), 1, "hciReadAfhChannelMap", False) <> 1 Then GoTo exit_function
@@ -112,7 +112,7 @@ exit_function:
         ' Authentication is enabled on the master before the connection starts, so that connection
         ' setup raises the link key request awaited below.
         If RunTest(hciWriteAuthenticationEnable(master.Handle, 1), 1, "hciWriteAuthenticationEnable", False) <> 1 Then GoTo exit_function
-        If RunTest(hciCreateConnectionNoWait(master.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap, &HCC18, 1, 0, 0, 1), 1, "hciCreateConnectionNoWait", False) <> 1 Then GoTo exit_function 'initiate connection setup
+        If RunTest(hciCreateConnectionNoWait(master.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap, HCI_ALL_ACL_PKTS, 1, 0, 0, 1), 1, "hciCreateConnectionNoWait", False) <> 1 Then GoTo exit_function 'initiate connection setup
         If RunTest(hciWaitForLinkKeyRequest(master.Handle, address.lap, address.uap, address.nap), 1, "hciWaitForLinkKeyRequest", False) <> 1 Then GoTo exit_function
         ' The link key request must name the slave. Any other address is logged, counted as a
         ' failure and ends the plan.

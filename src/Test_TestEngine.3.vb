@@ -298,7 +298,7 @@ theExit:
         Threading.Thread.Sleep(1000)
         ' A warm reset ends the plan, returning the chip from the audio radiotests before the
         ' connection is closed.
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then Exit Function
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> PASS Then Exit Function
 
         TestPlanAudio = PASS
 
@@ -325,7 +325,7 @@ theExit:
             End If
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
 
         TestPlanPcmLb = PASS
 
@@ -353,7 +353,7 @@ theExit:
             End If
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
 
         TestPlanPcmExtLb = PASS
 
@@ -381,7 +381,7 @@ theExit:
             End If
         End If
 
-        If RunTest(bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
+        If RunTest(bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset", False) <> PASS Then GoTo theExit
 
         TestPlanPcmTimingIn = PASS
 

@@ -43,7 +43,7 @@ Partial Class Test_TestEngine
 
         ' aclConn0 receives the connection handle here. The send and the disconnect below both
         ' depend on it.
-        If (RunTest(hciCreateConnectionNoInquiry(master.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap, 52248, 1, 0, slave.ClockOffset, 1, aclConn0), 1, "hciCreateConnectionNoInquiry") <> 1) Then
+        If (RunTest(hciCreateConnectionNoInquiry(master.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap, HCI_ALL_ACL_PKTS, 1, 0, slave.ClockOffset, 1, aclConn0), 1, "hciCreateConnectionNoInquiry") <> 1) Then
             Exit Function
         End If
 
@@ -473,11 +473,11 @@ Partial Class Test_TestEngine
 
             ' Both units get a warm reset after the measurement, slave first. Either reset failing
             ' returns 0.
-            If (RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1) Then
+            If (RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1) Then
                 Exit Function
             End If
 
-            If (RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1) Then
+            If (RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1) Then
                 Exit Function
             End If
             TestBer1 = 1
@@ -512,11 +512,11 @@ Partial Class Test_TestEngine
         End If
 
         'Cleanup
-        If (RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1) Then
+        If (RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1) Then
             Exit Function
         End If
 
-        If (RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1) Then
+        If (RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1) Then
             Exit Function
         End If
         TestRxstart1 = 1
@@ -573,11 +573,11 @@ Partial Class Test_TestEngine
                 End If
             End While
 
-            If (RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1) Then
+            If (RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1) Then
                 Exit Function
             End If
 
-            If (RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1) Then
+            If (RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1) Then
                 Exit Function
             End If
             TestBer2 = 1

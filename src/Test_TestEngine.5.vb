@@ -18,12 +18,12 @@ Partial Friend Class Test_TestEngine
         ' Set E&M destination to dm
         linkCount = 1
         linkHandle(0) = 1
-        If RunTest(TestEngine.psWrite(master.Handle, 972, 1, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
+        If RunTest(TestEngine.psWrite(master.Handle, PSKEY_ONCHIP_HCI_CLIENT, PS_STORES_I, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
 
         ' Use BCCMD to cold reset device
-        If RunTestBccmd(master.Handle, TestEngine.bccmdSetColdReset(master.Handle, 5000), 1, "bccmdSetColdReset") <> 1 Then
+        If RunTestBccmd(master.Handle, TestEngine.bccmdSetColdReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then
             ' Comes after the destination write so the device restarts with that setting.
             Exit Function
         End If
@@ -46,7 +46,7 @@ Partial Friend Class Test_TestEngine
         End If
 
         ' Use BCCMD to cold reset device
-        If RunTestBccmd(master.Handle, TestEngine.bccmdSetColdReset(master.Handle, 5000), 1, "bccmdSetColdReset") <> 1 Then
+        If RunTestBccmd(master.Handle, TestEngine.bccmdSetColdReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then
             Exit Function
         End If
 
@@ -83,12 +83,12 @@ Partial Friend Class Test_TestEngine
         ' Set E&M destination to dm
         linkCount = 1
         linkHandle(0) = 1
-        If RunTest(TestEngine.psWrite(slave.Handle, 972, 1, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
+        If RunTest(TestEngine.psWrite(slave.Handle, PSKEY_ONCHIP_HCI_CLIENT, PS_STORES_I, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
 
         ' Use BCCMD to cold reset device
-        If RunTestBccmd(slave.Handle, TestEngine.bccmdSetColdReset(slave.Handle, 5000), 1, "bccmdSetColdReset") <> 1 Then
+        If RunTestBccmd(slave.Handle, TestEngine.bccmdSetColdReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then
             Exit Function
         End If
 
@@ -122,12 +122,12 @@ Partial Friend Class Test_TestEngine
         ' The slave keeps the DM destination written earlier; only the master is switched to HCI
         ' here.
         linkHandle(0) = 0
-        If RunTest(TestEngine.psWrite(master.Handle, 972, 1, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
+        If RunTest(TestEngine.psWrite(master.Handle, PSKEY_ONCHIP_HCI_CLIENT, PS_STORES_I, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
 
         ' Use BCCMD to cold reset device
-        If RunTestBccmd(master.Handle, TestEngine.bccmdSetColdReset(master.Handle, 5000), 1, "bccmdSetColdReset") <> 1 Then
+        If RunTestBccmd(master.Handle, TestEngine.bccmdSetColdReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then
             Exit Function
         End If
 
@@ -141,7 +141,7 @@ Partial Friend Class Test_TestEngine
             Log("Inquiring...")
 
             ' Start an inquiry
-            If RunTest(TestEngine.hciInquiry(master.Handle, 10, 0, &H9E8B33), 1, "hciInquiry", False) <> 1 Then
+            If RunTest(TestEngine.hciInquiry(master.Handle, 10, 0, GIAC), 1, "hciInquiry", False) <> 1 Then
                 Exit Function
             End If
 
@@ -223,22 +223,22 @@ Partial Friend Class Test_TestEngine
         linkCount = 1
         ' The same one-word value 0 is written to the slave as well.
         linkHandle(0) = 0
-        If RunTest(TestEngine.psWrite(master.Handle, 972, 1, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
+        If RunTest(TestEngine.psWrite(master.Handle, PSKEY_ONCHIP_HCI_CLIENT, PS_STORES_I, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
 
         ' Set E&M destination to hci for slave
-        If RunTest(TestEngine.psWrite(slave.Handle, 972, 1, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
+        If RunTest(TestEngine.psWrite(slave.Handle, PSKEY_ONCHIP_HCI_CLIENT, PS_STORES_I, linkCount, linkHandle), 1, "psWrite", False) <> 1 Then
             Exit Function
         End If
 
         ' Use BCCMD to warm reset device
-        If RunTestBccmd(master.Handle, TestEngine.bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then
+        If RunTestBccmd(master.Handle, TestEngine.bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then
             Exit Function
         End If
 
         ' Use BCCMD to warm reset device
-        If RunTestBccmd(slave.Handle, TestEngine.bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then
+        If RunTestBccmd(slave.Handle, TestEngine.bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then
             Exit Function
         End If
         ' The 5000 ms pause comes after both resets and before any command goes to the slave.
@@ -257,7 +257,7 @@ Partial Friend Class Test_TestEngine
             Log("Inquiring...")
 
             ' Start an inquiry
-            If RunTest(TestEngine.hciInquiry(master.Handle, 10, 0, &H9E8B33), 1, "hciInquiry", False) <> 1 Then
+            If RunTest(TestEngine.hciInquiry(master.Handle, 10, 0, GIAC), 1, "hciInquiry", False) <> 1 Then
                 Exit Function
             End If
 
@@ -320,7 +320,7 @@ Partial Friend Class Test_TestEngine
                                            slave.BtAddr.lap, _
                                            slave.BtAddr.uap, _
                                            slave.BtAddr.nap, _
-                                           52248, _
+                                           HCI_ALL_ACL_PKTS, _
                                            aclConn0), 1, "hciCreateConnection", False) <> 1 Then
             Exit Function
         End If
@@ -359,7 +359,7 @@ Partial Friend Class Test_TestEngine
         End If
 
         ' Create sco connection for master
-        If RunTest(TestEngine.hciCreateScoConnection(master.Handle, aclConn0, 224, scoConn0), 1, "hciCreateScoConnection", False) <> 1 Then
+        If RunTest(TestEngine.hciCreateScoConnection(master.Handle, aclConn0, HCI_ADD_SCO_ALL_PKTS, scoConn0), 1, "hciCreateScoConnection", False) <> 1 Then
             Exit Function
         End If
 
@@ -403,7 +403,7 @@ Partial Friend Class Test_TestEngine
                                                slave.BtAddr.lap, _
                                                slave.BtAddr.uap, _
                                                slave.BtAddr.nap, _
-                                               52248, _
+                                               HCI_ALL_ACL_PKTS, _
                                                aclConn0), 1, "hciCreateConnection", False) <> 1 Then
                 Exit Function
             End If
@@ -466,7 +466,7 @@ Partial Friend Class Test_TestEngine
                                                  32, _
                                                  voiceSetting, _
                                                  0, _
-                                                 63, _
+                                                 HCI_SETUP_SCO_ALL_PKTS, _
                                                  scoConn0), 1, "hciSetupScoConnection", False) <> 1 Then
                 Exit Function
             End If
@@ -506,7 +506,7 @@ Partial Friend Class Test_TestEngine
                                                     slave.BtAddr.lap, _
                                                     slave.BtAddr.uap, _
                                                     slave.BtAddr.nap, _
-                                                    52248, _
+                                                    HCI_ALL_ACL_PKTS, _
                                                     1, _
                                                     0, _
                                                     slave.ClockOffset, _
@@ -538,7 +538,7 @@ Partial Friend Class Test_TestEngine
                                                     slave.BtAddr.lap, _
                                                     slave.BtAddr.uap, _
                                                     slave.BtAddr.nap, _
-                                                    52248, _
+                                                    HCI_ALL_ACL_PKTS, _
                                                     1, _
                                                     0, _
                                                     slave.ClockOffset, _
@@ -684,7 +684,7 @@ Partial Friend Class Test_TestEngine
                                                           slave.BtAddr.lap, _
                                                           slave.BtAddr.uap, _
                                                           slave.BtAddr.nap, _
-                                                          52248, _
+                                                          HCI_ALL_ACL_PKTS, _
                                                           1, _
                                                           0, _
                                                           slave.ClockOffset, _

@@ -88,8 +88,8 @@ Partial Friend Class Test_TestEngine
 
         ' The test ends by warm-resetting the slave, then the master. A failed reset returns 0
         ' even when every measurement passed.
-        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return 0
-        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return 0
+        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return 0
+        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return 0
 
         hciRet = 1
         Return hciRet
@@ -136,8 +136,8 @@ Partial Friend Class Test_TestEngine
             End If
         Next
 
-        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return 0
-        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return 0
+        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return 0
+        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return 0
 
         hciRet = 1
         Return hciRet
@@ -183,8 +183,8 @@ Partial Friend Class Test_TestEngine
             End If
         Next
 
-        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return 0
-        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return 0
+        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return 0
+        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return 0
 
         hciRet = 1
         Return hciRet
@@ -251,8 +251,8 @@ Partial Friend Class Test_TestEngine
             End If
         End If
 
-        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return result
-        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return result
+        If RunTestBccmd(slave.Handle, bccmdSetWarmReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return result
+        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return result
 
         result = 1
         Return result
@@ -282,7 +282,7 @@ Partial Friend Class Test_TestEngine
         If RunTest(radiotestCfgHoppingSeq(master.Handle, configs), 1, "radiotestCfgHoppingSeq", False) <> 1 Then Return result
         If RunTest(radiotestTxdata2(master.Handle, 0, 25 * 2, 0), 1, "radiotestTxdata2", False) <> 1 Then Return result
 
-        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, 5000), 1, "bccmdSetWarmReset") <> 1 Then Return result
+        If RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetWarmReset") <> 1 Then Return result
         result = 1
         Return result
     End Function
@@ -386,20 +386,20 @@ Partial Friend Class Test_TestEngine
 
         result = 0
 
-        If RunTest(psWriteVerify(master.Handle, PSKEY_USR0, 1, 1, writeData), 1, "psWriteVerify", False) <> 1 Then Return result
+        If RunTest(psWriteVerify(master.Handle, PSKEY_USR0, PS_STORES_I, 1, writeData), 1, "psWriteVerify", False) <> 1 Then Return result
 
         ' The buffer is cleared before the read so the logged value comes from the device, not
         ' from the buffer.
         writeData(0) = 0
 
-        If RunTest(psRead(master.Handle, PSKEY_USR0, 7, 1, writeData, dataLength), 1, "psRead", False) <> 1 Then Return result
+        If RunTest(psRead(master.Handle, PSKEY_USR0, PS_STORES_IFR, 1, writeData, dataLength), 1, "psRead", False) <> 1 Then Return result
         Log("Read " & CUInt(writeData(0)))
 
-        If RunTest(psClear(master.Handle, PSKEY_USR0, 1), 1, "psClear", False) <> 1 Then Return result
+        If RunTest(psClear(master.Handle, PSKEY_USR0, PS_STORES_I), 1, "psClear", False) <> 1 Then Return result
 
         ' The expected result here is 0, not 1. Once psClear has removed PSKEY_USR0, this read is
         ' meant to fail, and a successful read makes the method return 0.
-        If RunTest(psRead(master.Handle, PSKEY_USR0, 7, 1, writeData, dataLength), 0, "psRead", False) <> 1 Then Return result
+        If RunTest(psRead(master.Handle, PSKEY_USR0, PS_STORES_IFR, 1, writeData, dataLength), 0, "psRead", False) <> 1 Then Return result
 
         If RunTest(psFactorySet(master.Handle), 1, "psFactorySet", False) <> 1 Then Return result
 
@@ -417,7 +417,7 @@ Partial Friend Class Test_TestEngine
         Randomize()
         writeData(0) = Int(256 * Rnd())
 
-        If RunTest(psSize(master.Handle, 1, 7, offset), 1, "psSize", False) <> 1 Then Return result
+        If RunTest(psSize(master.Handle, PSKEY_BDADDR, PS_STORES_IFR, offset), 1, "psSize", False) <> 1 Then Return result
 
         ' Key 1 must be exactly 4 words long. The buffers hold 5 elements, and the rest of the
         ' method reads and writes 4.
@@ -429,20 +429,20 @@ Partial Friend Class Test_TestEngine
 
         ' The original contents are kept in readData and written back at the end, so key 1 is left
         ' as it was found.
-        If RunTest(psRead(master.Handle, 1, 7, 4, readData, dataLength), 1, "psRead", False) <> 1 Then Return result
+        If RunTest(psRead(master.Handle, PSKEY_BDADDR, PS_STORES_IFR, 4, readData, dataLength), 1, "psRead", False) <> 1 Then Return result
 
         Log("Writing value : " & writeData(0).ToString())
 
-        If RunTest(psWriteVerify(master.Handle, 1, 1, 4, writeData), 1, "psWriteVerify", False) <> 1 Then Return result
+        If RunTest(psWriteVerify(master.Handle, PSKEY_BDADDR, PS_STORES_I, 4, writeData), 1, "psWriteVerify", False) <> 1 Then Return result
 
         writeData(0) = 0
 
-        If RunTest(psRead(master.Handle, 1, 7, 4, writeData, dataLength), 1, "psRead", False) <> 1 Then Return result
+        If RunTest(psRead(master.Handle, PSKEY_BDADDR, PS_STORES_IFR, 4, writeData, dataLength), 1, "psRead", False) <> 1 Then Return result
 
         Log("Read value : " & CUInt(writeData(0)))
 
         ' offset is the size returned by psSize, which was already checked to be 4.
-        If RunTest(psWrite(master.Handle, 1, 1, offset, readData), 1, "psWrite", False) <> 1 Then Return result
+        If RunTest(psWrite(master.Handle, PSKEY_BDADDR, PS_STORES_I, offset, readData), 1, "psWrite", False) <> 1 Then Return result
 
         result = 1
         Return result

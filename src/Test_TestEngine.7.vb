@@ -78,14 +78,14 @@ Partial Friend Class Test_TestEngine
         Else
             ' Starts from a cleared store, so only the values written here and those from the
             ' merged file are present.
-            If RunTest(psClearAll(master.Handle, 11), 1, "psClearAll", False) <> 1 Then Exit Function
+            If RunTest(psClearAll(master.Handle, PS_STORES_TIF), 1, "psClearAll", False) <> 1 Then Exit Function
             If RunTest(psWriteBdAddr(master.Handle, &HF501, &H5B, &H2), 1, "psWriteBdAddr", False) <> 1 Then Exit Function
 
             currentUTS = &H2
             ' Allocates two elements, but the write below uses only element 0, with a count of 1.
             utsData = New UInt16(1) {}
             utsData(0) = currentUTS
-            If RunTest(psWriteVerify(master.Handle, &H229, 1, 1, utsData), 1, "psWriteVerify", False) <> 1 Then Exit Function
+            If RunTest(psWriteVerify(master.Handle, &H229, PS_STORES_I, 1, utsData), 1, "psWriteVerify", False) <> 1 Then Exit Function
 
 
             ' USR1 is written before the merge and must read back unchanged as 1, 2, 3, 4.
@@ -129,7 +129,7 @@ Partial Friend Class Test_TestEngine
                     IncrementFailures()
                 Else
 
-                    If RunTest(psRead(master.Handle, &H229, 11, 1, utsData, readUTS), 0, "psRead", False) <> 1 Then
+                    If RunTest(psRead(master.Handle, &H229, PS_STORES_TIF, 1, utsData, readUTS), 0, "psRead", False) <> 1 Then
                         Log("Data read after merge was not as expected (PSKEY_DEEP_SLEEP_STATE)")
                     Else
 
@@ -212,8 +212,8 @@ Partial Friend Class Test_TestEngine
         Dim result As Integer
 
         ' The slave is reset first. If its reset fails, the master is not reset.
-        If RunTestBccmd(slave.Handle, bccmdSetColdReset(slave.Handle, 5000), 1, "bccmdSetColdReset") <> 1 Then Exit Function
-        If RunTestBccmd(master.Handle, bccmdSetColdReset(master.Handle, 5000), 1, "bccmdSetColdReset") <> 1 Then Exit Function
+        If RunTestBccmd(slave.Handle, bccmdSetColdReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then Exit Function
+        If RunTestBccmd(master.Handle, bccmdSetColdReset(master.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then Exit Function
 
         pass = 1
 

@@ -79,15 +79,15 @@ Partial Friend Class Test_TestEngine
             Return returnValue
         End If
 
-        If RunTest(hciCreateConnection(master.Handle, 20752, 91, 2, 52248, aclConn0), 2, "hciCreateConnection", False) <> 1 Then
+        If RunTest(hciCreateConnection(master.Handle, 20752, 91, 2, HCI_ALL_ACL_PKTS, aclConn0), 2, "hciCreateConnection", False) <> 1 Then
             Return returnValue
         End If
 
-        If RunTest(hciCreateConnectionNoInquiry(master.Handle, 20752, 91, 2, 52248, 1, 0, slave.ClockOffset, 1, aclConn0), 2, "hciCreateConnectionNoInquiry", False) <> 1 Then
+        If RunTest(hciCreateConnectionNoInquiry(master.Handle, 20752, 91, 2, HCI_ALL_ACL_PKTS, 1, 0, slave.ClockOffset, 1, aclConn0), 2, "hciCreateConnectionNoInquiry", False) <> 1 Then
             Return returnValue
         End If
 
-        If RunTest(hciCreateScoConnection(master.Handle, aclConn0, 224, scoConn0), 2, "hciCreateScoConnection", False) <> 1 Then
+        If RunTest(hciCreateScoConnection(master.Handle, aclConn0, HCI_ADD_SCO_ALL_PKTS, scoConn0), 2, "hciCreateScoConnection", False) <> 1 Then
             Return returnValue
         End If
 
@@ -118,7 +118,7 @@ Partial Friend Class Test_TestEngine
             Return returnValue
         End If
 
-        If RunTest(hciInquiry(master.Handle, 10, 0, &H9E8B33), 2, "hciInquiry", False) <> 1 Then
+        If RunTest(hciInquiry(master.Handle, 10, 0, GIAC), 2, "hciInquiry", False) <> 1 Then
             Return returnValue
         End If
 
@@ -191,7 +191,7 @@ Partial Friend Class Test_TestEngine
             Return returnValue
         End If
 
-        If RunTest(hciCreateConnectionNoWait(master.Handle, 20752, 91, 2, 52248, 1, 0, 0, 1), 2, "hciCreateConnectionNoWait", False) <> 1 Then
+        If RunTest(hciCreateConnectionNoWait(master.Handle, 20752, 91, 2, HCI_ALL_ACL_PKTS, 1, 0, 0, 1), 2, "hciCreateConnectionNoWait", False) <> 1 Then
             Return returnValue
         End If
 
