@@ -536,21 +536,21 @@ Friend Class Test_TestE2
     Private Function TestGangBlockingMain(ByVal broadcastMask As UInt16, ByVal expectedMask As UInt16) As Integer
 
         Dim status As Integer = TEST_FAILED
-        Dim detstatus As Integer
-        Dim devT As Integer
-        Dim lpTE2Results As Integer
+        Dim broadcastStatus As Integer
+        Dim broadcastResult As Integer
+        Dim expectedVerifyResult As Integer
 
-        Dim multMask As Boolean
+        Dim partialFailureExpected As Boolean
         Dim expectedPassFail As Integer
 
         Dim numDev As Integer
-        Dim devTemp As UInt16
+        Dim positionsToVerify As UInt16
 
         If RunTE2Test(Init(0), 0, "te2Open") < TEST_PASSED Then
             Return status
         End If
 
-        multMask = False
+        partialFailureExpected = False
         expectedPassFail = 0
 
         'If the broadcast mask is 0, that is Auto-detect, so EEPROM
@@ -561,15 +561,15 @@ Friend Class Test_TestE2
             ' Reached only with a nonzero broadcastMask that differs from expectedMask, as in
             ' the partial-failure plan (3,1). The broadcast fill and program must then return
             ' &H12 instead of 0.
-            multMask = True
+            partialFailureExpected = True
             expectedPassFail = &H12
         End If
 
         ' These are key tests, because they return the error
-        devT = te2FillBroad(0, broadcastMask, 1)
+        broadcastResult = te2FillBroad(0, broadcastMask, 1)
         ' The session is left open so CheckForDetectedDevices and CheckForFailedDevices can
         ' read per-device results from this broadcast.
-        detstatus = RunTE2TestNoClose(devT, expectedPassFail, "te2FillBroad")
+        broadcastStatus = RunTE2TestNoClose(broadcastResult, expectedPassFail, "te2FillBroad")
 
         If (broadcastMask = 0 AndAlso Not CheckForDetectedDevices(expectedMask)) Then
             te2Close()
@@ -577,20 +577,20 @@ Friend Class Test_TestE2
         ElseIf CheckForFailedDevices(expectedMask) Then
             te2Close()
             Return status
-        ElseIf detstatus <> TEST_PASSED Then
+        ElseIf broadcastStatus <> TEST_PASSED Then
             te2Close()
             Return status
         End If
 
-        devT = te2ProgramBroad(GetTestFilePath("_prog"), broadcastMask, 1)
-        detstatus = RunTE2TestNoClose(devT, expectedPassFail, "te2ProgramBroad")
+        broadcastResult = te2ProgramBroad(GetTestFilePath("_prog"), broadcastMask, 1)
+        broadcastStatus = RunTE2TestNoClose(broadcastResult, expectedPassFail, "te2ProgramBroad")
         If (broadcastMask = 0 AndAlso Not CheckForDetectedDevices(expectedMask)) Then
             te2Close()
             Return status
         ElseIf CheckForFailedDevices(expectedMask) Then
             te2Close()
             Return status
-        ElseIf detstatus <> TEST_PASSED Then
+        ElseIf broadcastStatus <> TEST_PASSED Then
             te2Close()
             Return status
         End If
@@ -602,47 +602,47 @@ Friend Class Test_TestE2
         'for the noautodetect test, the mask that said which ones to program was different
         'from the mask of the positions that actually passed, so reset the programmed mask
         'to what should have passed
-        devTemp = broadcastMask
+        positionsToVerify = broadcastMask
         ' In auto-detect mode broadcastMask is 0 and selects nothing, so the loop walks the
         ' positions that should have been detected instead.
         If (broadcastMask = 0) Then
-            devTemp = expectedMask
+            positionsToVerify = expectedMask
         End If
 
         ' Don't limit to the number of devices detected by FMSPI because we may be 
         ' using Flash SPI
         ' We just need to count the devices that say they match the broadcastMask 
         numDev = 0
-        ' Example: devTemp = 3 and expectedMask = 1. Position 0 must open and verify with 0.
+        ' Example: positionsToVerify = 3 and expectedMask = 1. Position 0 must open and verify with 0.
         ' Position 1 must open, but its verify must return -1. numDev ends at 1.
-        For e2UnitMask As UInt16 = 0 To MAX_MULTISPI_DEVICES - 1
+        For position As UInt16 = 0 To MAX_MULTISPI_DEVICES - 1
 
             ' bit select
-            If ((devTemp >> e2UnitMask) And 1) = 1 Then
+            If ((positionsToVerify >> position) And 1) = 1 Then
                 'by default assume should pass
-                lpTE2Results = 0
+                expectedVerifyResult = 0
 
                 'but some of the first ones might not match the mask and should actually
                 'fail
-                If ((expectedMask >> e2UnitMask) And 1) = 0 Then
+                If ((expectedMask >> position) And 1) = 0 Then
                     ' Positions that were broadcast to but are outside expectedMask should not
                     ' have been programmed, so their verify is expected to fail with -1.
-                    lpTE2Results = -1
+                    expectedVerifyResult = -1
                 End If
 
                 ' device open
-                If RunTE2Test(Init(e2UnitMask), 0, "te2Open") < TEST_PASSED Then
+                If RunTE2Test(Init(position), 0, "te2Open") < TEST_PASSED Then
                     Return status
                 End If
 
-                ' device verify specification: e2UnitMask and -1 because any devices that didn't match the 
+                ' device verify specification: position and -1 because any devices that didn't match the 
                 'broadcast or explicit mask should have errored and not programmed. i.e. only expect to verify those that passed.
-                If RunTE2Test(te2Verify(GetTestFilePath("_prog"), 1), lpTE2Results, "te2Verify (dev " & CStr(e2UnitMask) & ")") <> TEST_PASSED Then
+                If RunTE2Test(te2Verify(GetTestFilePath("_prog"), 1), expectedVerifyResult, "te2Verify (dev " & CStr(position) & ")") <> TEST_PASSED Then
 
-                    'If lpTE2Results was zero, it was expected to pass, i.e. was explicitly expected to state the device
+                    'If expectedVerifyResult was zero, it was expected to pass, i.e. was explicitly expected to state the device
                     'is written. Report that those that were omitted from the write did not write properly.
-                    If lpTE2Results = 0 Then
-                        Log(String.Format("Device ({0:X}) in mask failed to verify", e2UnitMask))
+                    If expectedVerifyResult = 0 Then
+                        Log(String.Format("Device ({0:X}) in mask failed to verify", position))
                     End If
 
                     te2Close()
@@ -651,7 +651,7 @@ Friend Class Test_TestE2
 
                 ' If the device was supposed to match and the result matches then this device
                 ' contributed to the count of the number of devices that matched
-                If (lpTE2Results = 0) Then
+                If (expectedVerifyResult = 0) Then
                     numDev += 1
                 End If
 
@@ -661,9 +661,9 @@ Friend Class Test_TestE2
             End If
             ' bit select
 
-        Next e2UnitMask
+        Next position
 
-        If multMask And numDev > 1 Then
+        If partialFailureExpected And numDev > 1 Then
             'there were actually two devices and they got fewer failures than they should have
             Log(String.Format("Make sure second device is disconnected"))
             IncrementFailures()

@@ -155,7 +155,7 @@ Partial Class Test_TestEngine
     End Function
 
     ''' <summary>
-    ''' Inquires for up to 10 devices of the test class and asks each one for its name. At least one
+    ''' Inquires for up to 10 devices and asks each one for its name. At least one
     ''' name must be returned.
     ''' </summary>
     Private Function TestHCIReadRemoteNameRequest() As Integer
@@ -176,7 +176,6 @@ Partial Class Test_TestEngine
 
         ' Initialise
         Const MAX_INQUIRY_RESULTS As UInt16 = 10
-        Const CLASS_OF_DEVICE_TEST As UInt32 = &H9E8B33
         ' Declaring with MAX_INQUIRY_RESULTS as the upper bound gives 11 elements, enough for the
         ' 10 results requested.
         Dim lap(MAX_INQUIRY_RESULTS) As UInt32
@@ -191,7 +190,7 @@ Partial Class Test_TestEngine
 
         ' Inquiry
         Log("Inquiring...")
-        If RunTest(hciInquiry(master.Handle, MAX_INQUIRY_RESULTS, 0, CLASS_OF_DEVICE_TEST), 1, "hciInquiry", False) <> 1 Then
+        If RunTest(hciInquiry(master.Handle, MAX_INQUIRY_RESULTS, 0, GIAC), 1, "hciInquiry", False) <> 1 Then
             Exit Function
         End If
 

@@ -78,7 +78,7 @@ Partial Friend Class Test_TestEngine
         TestPlanCapSenseCalibrate = FAILED
         'Variables for result retrieval
         Dim mapping(6) As UShort
-        Dim readThings As UShort
+        Dim readLength As UShort
         Dim i As UShort
 
         ' mapping is reused as the read buffer below, so this value is overwritten by the
@@ -92,11 +92,11 @@ Partial Friend Class Test_TestEngine
         If Not Me.RunTestBccmd(master.Handle, bccmdSetWarmReset(master.Handle, TEST_WARM_RESET_TIMEOUT), SUPPRESS_OK, "bccmdSetWarmReset") = PASSED Then Exit Function
 
         ' Intial BLuecore test program only runs CapSense calibrate once; it should store calibration data in PS
-        If Not Me.RunTest(psRead(master.Handle, PSKEY_CAP_SENSE_PRELOAD, PS_STORES_IFR, 6, mapping, readThings), SUPPRESS_OK, "psRead", False) = PASSED Then Exit Function
+        If Not Me.RunTest(psRead(master.Handle, PSKEY_CAP_SENSE_PRELOAD, PS_STORES_IFR, 6, mapping, readLength), SUPPRESS_OK, "psRead", False) = PASSED Then Exit Function
         ' Exactly six entries must come back, one per pad; any other count fails before a pad is
         ' checked.
-        If Not readThings = 6 Then
-            Me.Log("The readback of PSKEY calibration data was " & readThings & " entries but it should have been " & 6 & " entries.")
+        If Not readLength = 6 Then
+            Me.Log("The readback of PSKEY calibration data was " & readLength & " entries but it should have been " & 6 & " entries.")
             Me.IncrementFailures()
             Exit Function ' Malformed PSKEY data
         End If
@@ -353,14 +353,14 @@ Partial Friend Class Test_TestEngine
 
             ' The key is written as 32 lowercase hex digits, eight per word with no separators.
             ' For example, &H12345678 becomes 12345678 and &HFEDCBA9 becomes 0fedcba9.
-            Dim reader As System.IO.StreamWriter
+            Dim writer As System.IO.StreamWriter
             Dim keyFilePath As String = Application.StartupPath.ToString & "\custKey.txt"
-            reader = System.IO.File.CreateText(keyFilePath)
+            writer = System.IO.File.CreateText(keyFilePath)
             Dim ctr As Integer
             For ctr = 0 To customerKey.Length - 1
-                reader.Write(String.Format("{0:x8}", customerKey(ctr)))
+                writer.Write(String.Format("{0:x8}", customerKey(ctr)))
             Next ctr
-            reader.Close()
+            writer.Close()
 
             Dim piProc As New System.Diagnostics.Process
             piProc.StartInfo.FileName = Application.StartupPath.ToString & "\spiunlock.exe"

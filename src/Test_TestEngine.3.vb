@@ -249,14 +249,14 @@ theExit:
 #End Region
 #Region "Audio wrapper"
 
-    Public Function TestPlanaAudioWrapper() As Integer
+    Public Function TestPlanAudioWrapper() As Integer
 
         If RunTest(NewConnection(master), 1, "initTestEngine", False) <> PASS Then Exit Function
 
         Log(STR_SEPARATOR)
-        TestPlanaAudioWrapper = TestPlanAudio()
+        TestPlanAudioWrapper = TestPlanAudio()
 
-        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanaAudioWrapper = FAIL
+        If RunTest(CloseConnection(master), 1, "closeTestEngine", False) <> PASS Then TestPlanAudioWrapper = FAIL
 
     End Function
 

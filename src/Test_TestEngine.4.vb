@@ -159,23 +159,21 @@ Partial Class Test_TestEngine
         Dim status As UShort
 
         TestPlanBccmdI2CTransfer = 0
-        Dim lData(20) As Byte
-        Dim rData(20) As Byte
+        Dim transferData(20) As Byte
+        Dim expectedData(20) As Byte
         Dim i As Integer
-        Dim rBytes As UShort
-        Dim slaveaddress As UShort
-        Dim numregoctets As UShort
-        Dim lBytesLoop As UInteger
+        Dim i2cAddress As UShort
+        Dim readOctets As UShort
+        Dim writeOctets As UShort
         Dim tries As Integer = 0
         Log("Performing i2c write operation to slave address 0x23")
 
-        ' rBytes carries 0x23, the address named in the log line above.
-        rBytes = &H23
-        slaveaddress = 0
-        numregoctets = 1
-        lData(0) = 0
-        Log("Write byte: " & lData(0))
-        lBytesLoop = 0
+        ' i2cAddress carries 0x23, the address named in the log line above.
+        i2cAddress = &H23
+        readOctets = 0
+        writeOctets = 1
+        transferData(0) = 0
+        Log("Write byte: " & transferData(0))
 
         ' Writes PIO 12 three times in this order, with the values 500, 496 and 504.
         If (RunTestBccmd(master.Handle, bccmdSetPio(master.Handle, 12, 500), 1, "bccmdSetPio") <> 1) Then
@@ -191,13 +189,13 @@ Partial Class Test_TestEngine
         ' status starts at 0, so the transfer runs at least once. It is retried up to 10 times
         ' while the chip reports 0 octets.
         While ((status = 0) And (tries < 10))
-            If (RunTestBccmd(master.Handle, bccmdI2CTransfer(master.Handle, rBytes, numregoctets, slaveaddress, 1, lData, status), 1, "bccmdI2CTransfer") <> 1) Then
+            If (RunTestBccmd(master.Handle, bccmdI2CTransfer(master.Handle, i2cAddress, writeOctets, readOctets, 1, transferData, status), 1, "bccmdI2CTransfer") <> 1) Then
                 Exit Function
             End If
             tries += 1
         End While
-        ' A write of one register octet must report numregoctets + 1 = 2.
-        If (status <> (numregoctets + 1)) Then
+        ' A write of one register octet must report writeOctets + 1 = 2.
+        If (status <> (writeOctets + 1)) Then
             Log("Write octets did not match expected")
             IncrementFailures()
         Else
@@ -205,44 +203,44 @@ Partial Class Test_TestEngine
             Log("Performing i2c read operation from slave address 0x22")
 
 
-            rBytes = &H22
-            slaveaddress = 8
-            numregoctets = 0
+            i2cAddress = &H22
+            readOctets = 8
+            writeOctets = 0
 
-            ' Expected read bytes. rData(3) stays 0, so the comparison below also expects a zero
+            ' Expected read bytes. expectedData(3) stays 0, so the comparison below also expects a zero
             ' fourth byte.
-            rData(0) = 3
-            rData(1) = 1
-            rData(2) = 2
+            expectedData(0) = 3
+            expectedData(1) = 1
+            expectedData(2) = 2
 
             tries = 0
 
             ' Do...Loop always sends once, whatever status the write left behind.
             Do
-                If (RunTestBccmd(master.Handle, bccmdI2CTransfer(master.Handle, rBytes, numregoctets, slaveaddress, 1, lData, status), 1, "bccmdI2CTransfer") <> 1) Then
+                If (RunTestBccmd(master.Handle, bccmdI2CTransfer(master.Handle, i2cAddress, writeOctets, readOctets, 1, transferData, status), 1, "bccmdI2CTransfer") <> 1) Then
                     Exit Function
                 End If
                 tries += 1
             Loop While ((status = 0) And (tries < 10))
 
 
-            ' With slaveaddress = 8, the read must report 9.
-            If (status <> (slaveaddress + 1)) Then
+            ' With readOctets = 8, the read must report 9.
+            If (status <> (readOctets + 1)) Then
                 Log("Read octets did not match expected")
                 IncrementFailures()
             Else
                 ' Checks indexes 0 to 3, four bytes in total.
                 For i = 0 To 3
-                    If lData(i) <> rData(i) Then
+                    If transferData(i) <> expectedData(i) Then
                         Log("Read octets did not match expected")
                         IncrementFailures()
                         Exit Function
                     End If
                 Next
 
-                ' Logs the first slaveaddress (8) bytes of lData.
-                For i = 0 To (slaveaddress - 1)
-                    Log("Read byte: 0x" & lData(i).ToString("X2"))
+                ' Logs the first readOctets (8) bytes of transferData.
+                For i = 0 To (readOctets - 1)
+                    Log("Read byte: 0x" & transferData(i).ToString("X2"))
                 Next
                 TestPlanBccmdI2CTransfer = 1
             End If
@@ -256,12 +254,12 @@ Partial Class Test_TestEngine
         Dim auxStatus As Byte
         Dim auxStatus2 As Byte
         Dim auxStatus3 As Byte
-        Dim lData As UShort
-        Dim lReport As UShort
-        Dim lArray1 As UShort()
-        Dim lArray2 As UInteger()
-        Dim lArray3 As UShort()
-        Const lLength As UShort = 10
+        Dim pioValue As UShort
+        Dim faultCount As UShort
+        Dim faultCodes As UShort()
+        Dim faultTimestamps As UInteger()
+        Dim faultRepeats As UShort()
+        Const maxFaults As UShort = 10
         Dim sb As System.Text.StringBuilder
 
 
@@ -306,11 +304,11 @@ Partial Class Test_TestEngine
         End If
         Log("External clock period = " + CStr(status))
 
-        ' lData keeps the PIO value read here. It is written back after the all-0xFF check below.
-        If (RunTestBccmd(master.Handle, bccmdGetPio(master.Handle, 0, lData), 1, "bccmdGetPio") <> 1) Then
+        ' pioValue keeps the PIO value read here. It is written back after the all-0xFF check below.
+        If (RunTestBccmd(master.Handle, bccmdGetPio(master.Handle, 0, pioValue), 1, "bccmdGetPio") <> 1) Then
             Exit Function
         End If
-        Log("PIO = 0x" + Hex(lData))
+        Log("PIO = 0x" + Hex(pioValue))
 
         If (RunTestBccmd(master.Handle, bccmdGetAio(master.Handle, 1, status, auxStatus3), 1, "bccmdGetAio") <> 1) Then
             Exit Function
@@ -345,7 +343,7 @@ Partial Class Test_TestEngine
         Log("CHECK PIO PINS")
 
         ' Restores the PIO value saved earlier.
-        If (RunTestBccmd(master.Handle, bccmdSetPio(master.Handle, &HFF, lData), 1, "bccmdSetPio") <> 1) Then
+        If (RunTestBccmd(master.Handle, bccmdSetPio(master.Handle, &HFF, pioValue), 1, "bccmdSetPio") <> 1) Then
             Exit Function
         End If
         If (RunTestBccmd(master.Handle, bccmdGetVrefAdc(master.Handle, status, auxStatus3), 1, "bccmdGetVrefAdc") <> 1) Then
@@ -382,31 +380,31 @@ Partial Class Test_TestEngine
         'Only if we have HQ support, because the construct is returned by value, and a driver crash will result...
         If (master.HQSupported) Then
 
-            ' Each ReDim to lLength gives 11 elements (0 to 10), one more than the count passed to
+            ' Each ReDim to maxFaults gives 11 elements (0 to 10), one more than the count passed to
             ' the call.
-            ReDim lArray1(lLength), lArray2(lLength), lArray3(lLength)
+            ReDim faultCodes(maxFaults), faultTimestamps(maxFaults), faultRepeats(maxFaults)
 
-            If (RunTest(hqGetFaultReports(master.Handle, lLength, lArray1, lArray2, lArray3, lReport, 3000), 1, "hqGetFaultReports") <> 1) Then
+            If (RunTest(hqGetFaultReports(master.Handle, maxFaults, faultCodes, faultTimestamps, faultRepeats, faultCount, 3000), 1, "hqGetFaultReports") <> 1) Then
                 Exit Function
             End If
 
-            ' lReport is the number of reports returned. Only the first is logged, and more than
+            ' faultCount is the number of reports returned. Only the first is logged, and more than
             ' one only raises a warning.
-            If (lReport > 0) Then
-                Log("Received fault code = 0x" + Hex(lArray1(0)))
-                Log("Received fault timestamp = " + CStr(lArray2(0)))
-                Log("Received fault repeats = " + CStr(lArray3(0)))
+            If (faultCount > 0) Then
+                Log("Received fault code = 0x" + Hex(faultCodes(0)))
+                Log("Received fault timestamp = " + CStr(faultTimestamps(0)))
+                Log("Received fault repeats = " + CStr(faultRepeats(0)))
 
                 ' The capacity of 128 bounds the fault description that can be returned.
                 sb = New System.Text.StringBuilder(128)
 
-                If (RunTest(teGetFaultDesc(master.Handle, lArray1(0), sb), 1, "teGetFaultDesc") <> 1) Then
+                If (RunTest(teGetFaultDesc(master.Handle, faultCodes(0), sb), 1, "teGetFaultDesc") <> 1) Then
                     Exit Function
                 End If
 
                 Log("Received fault description: " + sb.ToString)
             End If
-            If (lReport > 1) Then
+            If (faultCount > 1) Then
                 Log("WARNING: More faults than expected were found")
             End If
         End If

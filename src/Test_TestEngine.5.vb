@@ -581,7 +581,7 @@ Partial Friend Class Test_TestEngine
     Private Function TransmitFile(ByVal OrigFileName As String) As Integer
         Dim state As Integer
         Dim FileNameSize As UInt32
-        Dim LostBytes As UInt32
+        Dim bytesRead As UInt32
         Dim FileName As New System.Text.StringBuilder
 
         TransmitFile = 0
@@ -614,11 +614,11 @@ Partial Friend Class Test_TestEngine
             End If
 
             ' ---------------- CHECK How many Bytes have been read ----------------
-            If RunTest(TestEngine.hciGetAclBytesRead(slave.Handle, LostBytes), 1, "hciGetAclBytesRead", False) <> 1 Then
+            If RunTest(TestEngine.hciGetAclBytesRead(slave.Handle, bytesRead), 1, "hciGetAclBytesRead", False) <> 1 Then
                 Exit Function
             End If
             ' The count logged is the slave's reported bytes read so far.
-            Log("Bytes read = " & LostBytes)
+            Log("Bytes read = " & bytesRead)
 
         Loop While (state <> 3) And _
                    (state <> 4) And polls < ACL_POLL_LIMIT

@@ -288,14 +288,14 @@ Partial Friend Class Test_TestEngine
     End Function
 
     Private Function TestPSInfo() As Integer
-        Dim object1 As Byte
-        Dim object2 As UInt16
+        Dim vmDisable As Byte
+        Dim usrLength As UInt16
         Dim pioMask As UInt16
         Dim radioTestTime As UInt32
         Dim powertable(16) As Byte
         Dim powertableExt(16) As Byte
         Dim powerTablePower(16) As Int32
-        Dim powertableValue(16) As UInt16
+        Dim usrValues(16) As UInt16
         Dim hostInterface As UInt16
         Dim xtalFtrim As UInt16
         Dim xtalOffset As Int16
@@ -339,24 +339,24 @@ Partial Friend Class Test_TestEngine
             Next
         End If
 
-        powertableValue(0) = Int(256 * Rnd())
+        usrValues(0) = Int(256 * Rnd())
         Log("Writing Value To PSKEY_USR0 : " & CUInt(pioMask))
         ' pioMask now holds the Lo Lvl Trim Enable value read above, not the PIO protect mask.
         ' That value is what gets written to user key 0.
         writeData(0) = pioMask
         If RunTest(psWriteUsrValue(master.Handle, 0, 1, writeData), 1, "psWriteUsrValue", False) <> 1 Then Return result
-        powertableValue(0) = 0
+        usrValues(0) = 0
 
-        ' object2 receives the number of values read, up to 16. When it is 0, the loop logs
+        ' usrLength receives the number of values read, up to 16. When it is 0, the loop logs
         ' nothing.
-        If RunTest(psReadUsrValue(master.Handle, 0, 16, object2, powertableValue), 1, "psReadUsrValue", False) <> 1 Then Return result
-        For counter = 0 To object2 - 1
-            Log(counter & ": Usr = " & CUInt(powertableValue(counter)))
+        If RunTest(psReadUsrValue(master.Handle, 0, 16, usrLength, usrValues), 1, "psReadUsrValue", False) <> 1 Then Return result
+        For counter = 0 To usrLength - 1
+            Log(counter & ": Usr = " & CUInt(usrValues(counter)))
         Next
 
         If (master.ChipType <> BCTypes.GEMINI) Then
-            If RunTest(psReadVmDisable(master.Handle, object1), 1, "psReadVmDisable", False) <> 1 Then Return result
-            Log("VM Disable = " & object1)
+            If RunTest(psReadVmDisable(master.Handle, vmDisable), 1, "psReadVmDisable", False) <> 1 Then Return result
+            Log("VM Disable = " & vmDisable)
         End If
 
         If (ChipHasXtalOffset(master.ChipType)) Then
@@ -410,18 +410,18 @@ Partial Friend Class Test_TestEngine
     Private Function TestPSWrite() As Integer
         Dim writeData(4) As UInt16
         Dim readData(4) As UInt16
-        Dim offset As UInt16
+        Dim keySize As UInt16
         Dim dataLength As UInt16
         Dim result As Integer = 0
 
         Randomize()
         writeData(0) = Int(256 * Rnd())
 
-        If RunTest(psSize(master.Handle, PSKEY_BDADDR, PS_STORES_IFR, offset), 1, "psSize", False) <> 1 Then Return result
+        If RunTest(psSize(master.Handle, PSKEY_BDADDR, PS_STORES_IFR, keySize), 1, "psSize", False) <> 1 Then Return result
 
         ' Key 1 must be exactly 4 words long. The buffers hold 5 elements, and the rest of the
         ' method reads and writes 4.
-        If (offset <> 4) Then
+        If (keySize <> 4) Then
             Log("ERROR: Incorrect size read")
             IncrementFailures()
             Return result
@@ -441,8 +441,8 @@ Partial Friend Class Test_TestEngine
 
         Log("Read value : " & CUInt(writeData(0)))
 
-        ' offset is the size returned by psSize, which was already checked to be 4.
-        If RunTest(psWrite(master.Handle, PSKEY_BDADDR, PS_STORES_I, offset, readData), 1, "psWrite", False) <> 1 Then Return result
+        ' keySize is the size returned by psSize, which was already checked to be 4.
+        If RunTest(psWrite(master.Handle, PSKEY_BDADDR, PS_STORES_I, keySize, readData), 1, "psWrite", False) <> 1 Then Return result
 
         result = 1
         Return result

@@ -56,17 +56,17 @@ Partial Friend Class Test_TestEngine
     ''' </summary>
     Private Function TestPSMerge() As Integer
         Dim pass As Integer = 0
-        Dim upperbdaddr As UInt32
-        Dim upperuap As Byte
-        Dim uppernap As UInt16
+        Dim mergedLap As UInt32
+        Dim mergedUap As Byte
+        Dim mergedNap As UInt16
         Dim usr0 As UInt16
         Dim usr1 As UInt16
         Dim currentUTS As UInt16 = 0
         Dim readUTS As UInt16
         Dim utsData() As UInt16
-        Dim a() As UInt16
-        Dim b() As UInt16
-        Dim result As UInt16
+        Dim usrRead() As UInt16
+        Dim usr1Values() As UInt16
+        Dim usrLength As UInt16
         Dim match As Boolean
         Dim count As UInt16
 
@@ -89,16 +89,16 @@ Partial Friend Class Test_TestEngine
 
 
             ' USR1 is written before the merge and must read back unchanged as 1, 2, 3, 4.
-            b = New UInt16() {&H1, &H2, &H3, &H4}
-            If RunTest(psWriteUsrValue(master.Handle, 1, 4, b), 1, "psWriteUsrValue", False) <> 1 Then Exit Function
+            usr1Values = New UInt16() {&H1, &H2, &H3, &H4}
+            If RunTest(psWriteUsrValue(master.Handle, 1, 4, usr1Values), 1, "psWriteUsrValue", False) <> 1 Then Exit Function
 
             If RunTest(psMergeFromFile(master.Handle, GetTestFilePath("test.psr")), 1, "psMergeFromFile", False) <> 1 Then Exit Function
             Log("Merged file (" & GetTestFilePath("test.psr") & ")")
 
-            result = 0
+            usrLength = 0
             ' Allocates five elements; the reads fill four.
-            a = New UInt16(4) {}
-            If RunTest(psReadUsrValue(master.Handle, 0, 4, result, a), 1, "psReadUsrValue", False) <> 1 Then Exit Function
+            usrRead = New UInt16(4) {}
+            If RunTest(psReadUsrValue(master.Handle, 0, 4, usrLength, usrRead), 1, "psReadUsrValue", False) <> 1 Then Exit Function
 
             currentUTS = &H1
             match = True
@@ -106,7 +106,7 @@ Partial Friend Class Test_TestEngine
             ' The condition is tested after the body, so count runs 0 to 3 and compares four
             ' words. USR0 is expected to hold 1, 2, 3, 4 after the merge.
             Do
-                If a(count) <> currentUTS Then match = False
+                If usrRead(count) <> currentUTS Then match = False
                 ' The sum widens to Integer, and CType narrows it back to UInt16.
                 currentUTS = CType(currentUTS + 1, UInt16)
                 count = CType(count + 1, UInt16)
@@ -116,12 +116,12 @@ Partial Friend Class Test_TestEngine
                 IncrementFailures()
             Else
 
-                If RunTest(psReadUsrValue(master.Handle, 1, 4, result, a), 1, "psReadUsrValue", False) <> 1 Then Exit Function
+                If RunTest(psReadUsrValue(master.Handle, 1, 4, usrLength, usrRead), 1, "psReadUsrValue", False) <> 1 Then Exit Function
 
                 match = True
                 count = 0
                 Do
-                    If a(count) <> b(count) Then match = False
+                    If usrRead(count) <> usr1Values(count) Then match = False
                     count = CType(count + 1, UInt16)
                 Loop While count <= 3
                 If Not match Then
@@ -133,11 +133,11 @@ Partial Friend Class Test_TestEngine
                         Log("Data read after merge was not as expected (PSKEY_DEEP_SLEEP_STATE)")
                     Else
 
-                        If RunTest(psReadBdAddr(master.Handle, upperbdaddr, upperuap, uppernap), 1, "psReadBdAddr", False) <> 1 Then Exit Function
+                        If RunTest(psReadBdAddr(master.Handle, mergedLap, mergedUap, mergedNap), 1, "psReadBdAddr", False) <> 1 Then Exit Function
 
                         ' The address was written with LAP &HF501 before the merge. It must read
                         ' &HF507 afterwards, with UAP and NAP unchanged.
-                        If upperbdaddr <> &HF507 Or upperuap <> &H5B Or uppernap <> CType(2, UInt16) Then
+                        If mergedLap <> &HF507 Or mergedUap <> &H5B Or mergedNap <> CType(2, UInt16) Then
                             Log("Data read after merge was not as expected (BdAddr)")
                             IncrementFailures()
                         Else

@@ -21,13 +21,13 @@ Partial Friend Class Test_TestEngine
     Private Function TestSpiUnsupported() As Integer
         Dim returnValue As Integer
         Dim data() As Byte
-        Dim hciDataArray() As UInt32
-        Dim aclBuffer As Integer
-        Dim connHandleArray() As UInt16
-        Dim pktFlags() As Byte
-        Dim bdAddrArray() As UInt16
+        Dim laps() As UInt32
+        Dim aclState As Integer
+        Dim clockOffsets() As UInt16
+        Dim uaps() As Byte
+        Dim naps() As UInt16
         Dim inquiryResultsSize As UInt32
-        Dim lq As Byte
+        Dim linkQuality As Byte
         ' This builder has a capacity of 128 and is shared by hciReadRemoteNameRequest and
         ' hciGetAclFileName.
         Dim name As New System.Text.StringBuilder(128)
@@ -38,10 +38,10 @@ Partial Friend Class Test_TestEngine
         ReDim data(10)
         ' Each of these four arrays holds 26 elements, and all four are passed together to
         ' hciGetInquiryResults.
-        ReDim hciDataArray(25)
-        ReDim pktFlags(25)
-        ReDim bdAddrArray(25)
-        ReDim connHandleArray(25)
+        ReDim laps(25)
+        ReDim uaps(25)
+        ReDim naps(25)
+        ReDim clockOffsets(25)
 
         returnValue = 0
 
@@ -110,11 +110,11 @@ Partial Friend Class Test_TestEngine
             Return returnValue
         End If
 
-        If RunTest(hciGetInquiryResults(master.Handle, hciDataArray, pktFlags, bdAddrArray, connHandleArray, 0, inquiryResultsSize), 2, "hciGetInquiryResults", False) <> 1 Then
+        If RunTest(hciGetInquiryResults(master.Handle, laps, uaps, naps, clockOffsets, 0, inquiryResultsSize), 2, "hciGetInquiryResults", False) <> 1 Then
             Return returnValue
         End If
 
-        If RunTest(hciGetLinkQuality(master.Handle, aclConn0, lq), 2, "hciGetLinkQuality", False) <> 1 Then
+        If RunTest(hciGetLinkQuality(master.Handle, aclConn0, linkQuality), 2, "hciGetLinkQuality", False) <> 1 Then
             Return returnValue
         End If
 
@@ -183,7 +183,7 @@ Partial Friend Class Test_TestEngine
             Return returnValue
         End If
 
-        If RunTest(hciGetAclState(master.Handle, aclBuffer), 2, "hciGetAclState", False) <> 1 Then
+        If RunTest(hciGetAclState(master.Handle, aclState), 2, "hciGetAclState", False) <> 1 Then
             Return returnValue
         End If
 

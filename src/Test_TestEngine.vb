@@ -342,7 +342,7 @@ Partial Friend Class Test_TestEngine
             "This test requires two devices set up to receive external HCI traffic." & vbCrLf & _
             "It tests TrueTest's HCI/DM functions. Tests fix for B-7008." & vbCrLf & _
             "This test should be run at least once over H4 transport to test B-2999.")
-        AddTestPlan("TestPlanAudio", New TestPlanFunc(AddressOf TestPlanaAudioWrapper), 126, 1, _
+        AddTestPlan("TestPlanAudio", New TestPlanFunc(AddressOf TestPlanAudioWrapper), 126, 1, _
             "This test requires one device. It tests audio tone and loopback functions." & vbCrLf & _
             "It tests the fix for B-5151 by writing RADIOTEST_CODEC_STEREO_LB to the device" & vbCrLf & _
             "with a sample rate of 44.1KHz and routing MicL to SpkL and MicR to SpkR" & vbCrLf & _

@@ -280,20 +280,19 @@ Friend Class Test_TestFlash
 
     ''' <summary>
     ''' The connection type selects the value passed as tf.Open's transport argument: 1 for LPT SPI,
-    ''' 2 otherwise. The local named port holds that value. The port argument is the master
-    ''' connection's SPI port number.
+    ''' 2 otherwise. The port argument is the master connection's SPI port number.
     ''' </summary>
     Private Function Open(ByVal tf As TestFlash_Interface) As Integer
-        Dim port As Integer
+        Dim transport As Integer
         Dim retVal As Integer
 
         If (Me.GetConn(Test.ConnTarget.MASTER).SpiType = Transports.SpiTypes.LPT_SPI) Then
-            port = 1
+            transport = 1
         Else
-            port = 2
+            transport = 2
         End If
 
-        retVal = tf.Open(port, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts))
+        retVal = tf.Open(transport, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts))
         Return retVal
     End Function
 
@@ -301,16 +300,16 @@ Friend Class Test_TestFlash
     ''' Same as Open, but the caller's key is used instead of Test.SPIUnlockKey.
     ''' </summary>
     Private Function OpenOverrideKey(ByVal tf As TestFlash_Interface, ByRef unlockKey As String) As Integer
-        Dim port As Integer
+        Dim transport As Integer
         Dim retVal As Integer
 
         If (Me.GetConn(Test.ConnTarget.MASTER).SpiType = Transports.SpiTypes.LPT_SPI) Then
-            port = 1
+            transport = 1
         Else
-            port = 2
+            transport = 2
         End If
 
-        retVal = tf.OpenOverrideKey(port, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts), unlockKey)
+        retVal = tf.OpenOverrideKey(transport, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts), unlockKey)
         Return retVal
     End Function
 
@@ -868,7 +867,7 @@ failed:
         ' told 16.
         Dim rdValue(PS_MAX_DATA) As UInt16
         Dim I As Integer
-        Dim id As System.UInt16
+        Dim readLen As System.UInt16
         Dim version As System.UInt32
 
         Dim strBuf As New System.Text.StringBuilder(32)
@@ -900,7 +899,7 @@ failed:
 
         ' write and read back the BDADDR and check it is OK
         TestFlash.set_stores(PS_STORES_IFR)
-        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rpKey(0), PS_MAX_DATA, id), 1, "read_ps", False) <> TP_PASS) Then GoTo failed
+        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rpKey(0), PS_MAX_DATA, readLen), 1, "read_ps", False) <> TP_PASS) Then GoTo failed
 
         ' Writes go only to store I, while the readback below reads I, F and R together.
         TestFlash.set_stores(PS_STORES_I)
@@ -919,9 +918,9 @@ failed:
         If (Me.RunTest(TestFlash.write_ps_verify(PSKEY_BDADDR, wpKey(0), 4), 1, "write_ps_verify", False) <> TP_PASS) Then GoTo failed
 
         TestFlash.set_stores(PS_STORES_IFR)
-        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rdValue(0), PS_MAX_DATA, id), 1, "read_ps", False) <> TP_PASS) Then GoTo failed
+        If (Me.RunTest(TestFlash.read_ps(PSKEY_BDADDR, rdValue(0), PS_MAX_DATA, readLen), 1, "read_ps", False) <> TP_PASS) Then GoTo failed
         I = 0
-        ' The loop runs at least once and compares id words, the length read_ps reported. wpKey
+        ' The loop runs at least once and compares readLen words, the length read_ps reported. wpKey
         ' entries past index 3 stay 0.
         Do
 
@@ -933,7 +932,7 @@ failed:
                 GoTo failed
             End If
             I = I + 1
-        Loop While I < id
+        Loop While I < readLen
 
         TestFlash.set_stores(PS_STORES_I)
         ' Writes back the BDADDR captured in rpKey before the random write.
@@ -943,7 +942,7 @@ failed:
 
         ' After clear_ps, the read of PSKEY_USR0 is expected to return 0, not the 1 the other PS
         ' calls return on success.
-        If (Me.RunTest(TestFlash.read_ps(PSKEY_USR0, rdValue(0), PS_MAX_DATA, id), 0, "read_ps", False) <> TP_PASS) Then GoTo failed
+        If (Me.RunTest(TestFlash.read_ps(PSKEY_USR0, rdValue(0), PS_MAX_DATA, readLen), 0, "read_ps", False) <> TP_PASS) Then GoTo failed
 
         rdValue(0) = 1
         If (Me.RunTest(TestFlash.write_ps_verify(PSKEY_AMUX_AIO1, rdValue(0), 1), 0, "write_ps_verify", False) <> TP_PASS) Then GoTo failed
@@ -1588,37 +1587,37 @@ failed:
         Dim result As Integer = TP_FAIL
 
         Me.Log("TestFlashUnitTest_T1_30_A")
-        Dim tf As New TestFlashUnitTest_T1_30_A_thread
+        Dim tft As New TestFlashUnitTest_T1_30_A_thread
 
         Dim ts1 As System.Threading.ThreadStart
         Dim t1 As System.Threading.Thread
 
-        If Me.RunTest(tf.tf.ReadProgramFiles(DetermineTestFile(0)), 0, "flmReadProgramFiles", False) <> TP_PASS Then
+        If Me.RunTest(tft.tf.ReadProgramFiles(DetermineTestFile(0)), 0, "flmReadProgramFiles", False) <> TP_PASS Then
             Return result
         End If
-        If Me.RunTest(tf.tf.Open(Transports.ChipEnable.SPI_CE1, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts)), 0, "flmOpen", False) <> TP_PASS Then GoTo failed
+        If Me.RunTest(tft.tf.Open(Transports.ChipEnable.SPI_CE1, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts)), 0, "flmOpen", False) <> TP_PASS Then GoTo failed
         Try
             If chipFamily = ChipFamilies.uEnergy Then
-                If Me.RunTest(tf.tf.SetFlashType(1), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tft.tf.SetFlashType(1), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
             End If
-            If Me.RunTest(tf.tf.FlashErase(), 0, "flmEraseBlock", False) <> TP_PASS Then GoTo failed
+            If Me.RunTest(tft.tf.FlashErase(), 0, "flmEraseBlock", False) <> TP_PASS Then GoTo failed
 
-            ts1 = New System.Threading.ThreadStart(AddressOf tf.ThreadFunc)
+            ts1 = New System.Threading.ThreadStart(AddressOf tft.ThreadFunc)
             t1 = New System.Threading.Thread(ts1)
             t1.Start()
             Try
                 System.Threading.Thread.Sleep(100)
-                If Me.RunTest(tf.complete, TF_FAIL, "Thread not complete before close", False) <> TP_PASS Then GoTo failed
-                tf.tf.Close()
+                If Me.RunTest(tft.complete, TF_FAIL, "Thread not complete before close", False) <> TP_PASS Then GoTo failed
+                tft.tf.Close()
                 System.Threading.Thread.Sleep(100)
-                If Me.RunTest(tf.complete, TF_PASS, "Thread complete after close", False) <> TP_PASS Then GoTo failed
-                If Me.RunTest(tf.result, TF_PASS, "Thread result", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tft.complete, TF_PASS, "Thread complete after close", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tft.result, TF_PASS, "Thread result", False) <> TP_PASS Then GoTo failed
             Finally
                 ' Joined in Finally so the worker never outlives the test.
                 t1.Join()
             End Try
         Finally
-            tf.tf.Close()
+            tft.tf.Close()
         End Try
 
         ' this test plan has passed
@@ -1692,12 +1691,12 @@ failed:
     Public Function TestFlashUnitTest_T1_30_C() As Integer
         Dim result As Integer = TP_FAIL
         Dim gtf(1) As TestFlash_Multi_Interface
-        Dim O As Integer
+        Dim i As Integer
 
         Me.Log("TestFlashUnitTest_T1_30_C")
 
-        For O = 0 To UBound(gtf)
-            gtf(O) = New TestFlash_Multi_Interface
+        For i = 0 To UBound(gtf)
+            gtf(i) = New TestFlash_Multi_Interface
         Next
 
         If Me.RunTest(gtf(0).Open(Transports.ChipEnable.SPI_CE1, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts)), 0, "flmOpen 1", False) <> TP_PASS Then Return result
@@ -1747,7 +1746,7 @@ failed:
 
         Dim ts1 As System.Threading.ThreadStart
         Dim t1 As System.Threading.Thread
-        Dim tf2 As TestFlashUnitTest_T1_60_B_thread
+        Dim tft As TestFlashUnitTest_T1_60_B_thread
         Dim tf1 As New TestFlash_Multi_Interface
 
         ' Before any open, a program call is expected to fail with TF_FAIL and last error 4099,
@@ -1765,9 +1764,9 @@ failed:
             If Me.RunTest(tf1.FlashErase(), 0, "flmEraseBlock", False) <> TP_PASS Then GoTo failed
             If Me.RunTest(tf1.ReadProgramFiles(DetermineTestFile(0)), 0, "flmReadProgramFiles", False) <> TP_PASS Then GoTo failed
 
-            tf2 = New TestFlashUnitTest_T1_60_B_thread
-            tf2.tf = tf1
-            ts1 = New System.Threading.ThreadStart(AddressOf tf2.ThreadFunc)
+            tft = New TestFlashUnitTest_T1_60_B_thread
+            tft.tf = tf1
+            ts1 = New System.Threading.ThreadStart(AddressOf tft.ThreadFunc)
             t1 = New System.Threading.Thread(ts1)
             t1.Start()
             Try
@@ -1776,14 +1775,14 @@ failed:
 
                 ' -1 is TF_FAIL, the worker's initial complete value, so its ProgramBlock must
                 ' still be running.
-                If Me.RunTest(tf2.complete, -1, "Background thread not complete", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tft.complete, -1, "Background thread not complete", False) <> TP_PASS Then GoTo failed
 
                 ' A second blocking program on the same device is expected to succeed. By the time
                 ' it returns, the worker's call must have finished with TF_PASS.
                 If Me.RunTest(tf1.ProgramBlock(), 0, "flmProgramBlock", False) <> TP_PASS Then GoTo failed
 
-                If Me.RunTest(tf2.complete, TF_PASS, "Background thread complete", False) <> TP_PASS Then GoTo failed
-                If Me.RunTest(tf2.result, TF_PASS, "Background thread result", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tft.complete, TF_PASS, "Background thread complete", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tft.result, TF_PASS, "Background thread result", False) <> TP_PASS Then GoTo failed
 
             Finally
                 t1.Join()
@@ -2438,33 +2437,33 @@ failed:
 
         End Sub
         Public Sub ThreadProc()
-            Dim tfs As Integer
-            Dim tfu As Integer
-            Dim send As DateTime = Now
+            Dim passes As Integer
+            Dim failures As Integer
+            Dim startTime As DateTime = Now
             Dim gtf As New TestFlash_Multi_Interface
 
-            Do Until DateDiff(DateInterval.Second, send, Now) >= duration
+            Do Until DateDiff(DateInterval.Second, startTime, Now) >= duration
 
                 ' classic case of open failed.  Which is fine in this test however.
                 If gtf.Open(Transports.ChipEnable.SPI_CE1, device) <> TF_PASS Then
 
-                    tfu = tfu + 1
+                    failures = failures + 1
 
                 Else
 
                     Try
                         If Not program Then
 
-                            tfs = tfs + 1
+                            passes = passes + 1
 
                         ElseIf gtf.FlashErase() = TF_PASS Then
                             If gtf.ProgramBlock() = TF_PASS Then
-                                tfs = tfs + 1
+                                passes = passes + 1
                             Else
-                                tfu = tfu + 1
+                                failures = failures + 1
                             End If
                         Else
-                            tfu = tfu + 1
+                            failures = failures + 1
                         End If
                     Finally
                         ' Closes after every successful open so the next pass can reopen the same
@@ -2478,7 +2477,7 @@ failed:
             Loop
 
 
-            If tfs > 0 And tfu = 0 Then
+            If passes > 0 And failures = 0 Then
                 result = TF_PASS
             Else
                 result = TF_FAIL

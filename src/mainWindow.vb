@@ -135,13 +135,13 @@ Friend Class MainWindow
 
 		' Start up the log file
 		Dim logFilename As String = ".\TestLog" & Format(Now, "yyyyMMddHHmm")
-		Dim tmpFilename As String = logFilename & ".txt"
+		Dim logFilePath As String = logFilename & ".txt"
 		Dim fso As Object = CreateObject("Scripting.FileSystemObject")
 		Dim Count As UInteger = 1
 		' At most 100 names per minute: the base name, then _1 to _99. When _99 already exists the
 		' loop ends with Count at 101 without checking _100, and startup stops.
-		While fso.FileExists(tmpFilename) AndAlso Count <= 100
-			tmpFilename = logFilename & "_" & Count.ToString & ".txt"
+		While fso.FileExists(logFilePath) AndAlso Count <= 100
+			logFilePath = logFilename & "_" & Count.ToString & ".txt"
 			Count += 1
 		End While
 
@@ -152,7 +152,7 @@ Friend Class MainWindow
 			Application.Exit()
 		Else
 			' AddTestTargets runs only after the file exists, since Log writes to it.
-			logFile = fso.CreateTextFile(tmpFilename, True)
+			logFile = fso.CreateTextFile(logFilePath, True)
 			AddTestTargets()
 		End If
 
@@ -270,11 +270,11 @@ Friend Class MainWindow
 
 	' Set valid connection options
 	Private Sub SetTransportOptions(ByRef connTypeCombo As ComboBox, ByVal connFlags As Integer, ByVal portCombo As ComboBox)
-		Dim tmp As String = connTypeCombo.Text
+		Dim previousConnType As String = connTypeCombo.Text
 		' Both texts are read before the list is touched. Reselecting a connection type fires its
 		' SelectedIndexChanged, which runs SetPorts and rebuilds the port list with the first
 		' entry selected.
-		Dim tmp2 As String = portCombo.Text
+		Dim previousPort As String = portCombo.Text
 
 		connTypeCombo.Items.Clear()
 
@@ -308,8 +308,8 @@ Friend Class MainWindow
 
 
 		' Set conn type to previously selected option if possible, otherwise go for first in list
-		If (connTypeCombo.Items.Contains(tmp)) Then
-			connTypeCombo.SelectedItem = tmp
+		If (connTypeCombo.Items.Contains(previousConnType)) Then
+			connTypeCombo.SelectedItem = previousConnType
 		ElseIf (connTypeCombo.Items.Count > 0) Then
 			connTypeCombo.SelectedIndex = 0
 		End If
@@ -323,8 +323,8 @@ Friend Class MainWindow
 		End If
 
 		' Set port conn to previously selected option if possible, otherwise go for first in list
-		If (portCombo.Items.Contains(tmp2)) Then
-			portCombo.SelectedItem = tmp2
+		If (portCombo.Items.Contains(previousPort)) Then
+			portCombo.SelectedItem = previousPort
 		ElseIf (portCombo.Items.Count > 0) Then
 			portCombo.SelectedIndex = 0
 		End If
