@@ -1031,7 +1031,7 @@ Friend Class Test_TestE2
         End If
 
         ' A one-character key must also be rejected with -1.
-        If RunTE2Test(initOverrideKey(device, "j"), -1, "te2OpenSpiUnlock") <> TEST_PASSED Then
+        If RunTE2Test(initOverrideKey(device, INVALID_FORMAT_UNLOCK_KEY), -1, "te2OpenSpiUnlock") <> TEST_PASSED Then
             Return status
         End If
 

@@ -447,7 +447,7 @@ Partial Friend Class Test_TestEngine
         ' a plain NewConnection.
         If Not Me.RunTest(Me.NewConnectionOverrideKey(master, ""), 0, "initTestEngine (check locked)", False) = PASSED Then Exit Function
         If Not Me.RunTest(Me.NewConnectionOverrideKey(master, Nothing), 0, "initTestEngineSpiUnlock (null unlock key)", False) = PASSED Then Exit Function
-        If Not Me.RunTest(Me.NewConnectionOverrideKey(master, "j"), 0, "initTestEngineSpiUnlock (invalid format unlock key)", False) = PASSED Then Exit Function
+        If Not Me.RunTest(Me.NewConnectionOverrideKey(master, INVALID_FORMAT_UNLOCK_KEY), 0, "initTestEngineSpiUnlock (invalid format unlock key)", False) = PASSED Then Exit Function
         If Not Me.RunTest(Me.NewConnectionOverrideKey(master, WRONG_UNLOCK_KEY), 0, "initTestEngineSpiUnlock (incorrect unlock key)", False) = PASSED Then Exit Function
         If Not Me.RunTest(NewConnection(master), SUPPRESS_OK, "initTestEngineSpiUnlock (correct unlock key)", False) = PASSED Then Exit Function
 

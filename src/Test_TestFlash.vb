@@ -454,8 +454,8 @@ failed:
             Try
                 ' These two loads are expected to return -1. Only the family-specific file loaded
                 ' next has to succeed. uEnergy parts also switch to flash type 1 before it.
-                If Me.RunTest(tf.ReadProgramFiles(Me.GetTestFilePath("bc_abc")), -1, "ReadProgramFiles", False) <> TP_PASS Then GoTo failed
-                If Me.RunTest(tf.ReadProgramFiles(Me.GetTestFilePath("bc_abc.xpv")), -1, "ReadProgramFiles", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tf.ReadProgramFiles(Me.GetTestFilePath("bc_abc")), TF_FAIL, "ReadProgramFiles", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tf.ReadProgramFiles(Me.GetTestFilePath("bc_abc.xpv")), TF_FAIL, "ReadProgramFiles", False) <> TP_PASS Then GoTo failed
                 testfile = "bc_cyt"
                 If (Me.chipFamily = ChipFamilies.uEnergy) Then
                     testfile = "ue_hci"
@@ -515,7 +515,7 @@ failed:
             Try
                 If Me.RunTest(tf.SetFlashType(type), 0, "SetFlashType", False) <> TP_PASS Then GoTo failed
                 If Me.RunTest(tf.ReadProgramFiles(DetermineTestFile(type)), 0, "ReadProgramFiles", False) <> TP_PASS Then GoTo failed
-                If TestFlashProgramAndWait(tf) <> 1 Then GoTo failed
+                If TestFlashProgramAndWait(tf) <> TP_PASS Then GoTo failed
                 If Me.RunTest(tf.ResetAndStart(), 0, "ResetAndStart", False) <> TP_PASS Then GoTo failed
                 LogDownloadTime(tf)
             Finally
@@ -721,8 +721,7 @@ failed:
         ' Passed as the xtal argument. Every other open in this file passes the same 26.
         Const BCL_XTAL_SPEED_16MHZ As Integer = 26
 
-        ' 0 is the TP_FAIL value.
-        Dim result As Integer = 0
+        Dim result As Integer = TP_FAIL
         Dim i As Integer
         Dim count As UInt16
         Dim dev As UInt32
@@ -776,7 +775,7 @@ failed:
         gangTF = New TestFlash_Multi_Interface
         ' dev from flmConvertSpiPort becomes the device number, and so the mask bit, for the multi
         ' open.
-        If Me.RunTest(gangTF.OpenTrans(translator.ToString(), CInt(dev), 26), 0, "flmOpenTrans", False) <> TP_PASS Then GoTo failed
+        If Me.RunTest(gangTF.OpenTrans(translator.ToString(), CInt(dev), BCL_XTAL_SPEED_16MHZ), 0, "flmOpenTrans", False) <> TP_PASS Then GoTo failed
 
         Try
             If Me.RunTest(gangTF.StopProcessor(), 0, "flmStopProcessor", False) <> TP_PASS Then GoTo failed
@@ -1043,9 +1042,8 @@ failed:
             If Me.RunTest(tf.ReadProgramFiles(DetermineTestFile(type)), 0, "flReadProgramFiles", False) <> TP_PASS Then GoTo failed
             ' On freshly erased flash, the legacy verify is expected to return 2, the
             ' FLASH_ERROR_VERIFY_FAILED value, directly as its return code.
-            If Me.RunTest(tf.Verify(), 2, "flVerify", False) <> TP_PASS Then GoTo failed
-            ' TestFlashProgramAndWait returns TP_PASS, so its result is compared with 1.
-            If TestFlashProgramAndWait(tf) <> 1 Then GoTo failed
+            If Me.RunTest(tf.Verify(), FLASH_ERROR_VERIFY_FAILED, "flVerify", False) <> TP_PASS Then GoTo failed
+            If TestFlashProgramAndWait(tf) <> TP_PASS Then GoTo failed
             If Me.RunTest(tf.Verify(), 0, "flVerify", False) <> TP_PASS Then GoTo failed
 
         Finally
@@ -1065,9 +1063,9 @@ failed:
             ' The multi API reports the same mismatch another way: flmVerifyBlock returns
             ' TF_DEVICE_FAIL (-2), and the verify error 2 is read back through the per-device
             ' error below.
-            If Me.RunTest(gtf.Verify(), -2, "flmVerify", False) <> TP_PASS Then GoTo failed
-            If Me.RunTest(gtf.GetLastError(), 2, "flmGetDeviceError", False) <> TP_PASS Then GoTo failed
-            If TestFlashProgramAndWait(gtf) <> 1 Then GoTo failed
+            If Me.RunTest(gtf.Verify(), TF_DEVICE_FAIL, "flmVerify", False) <> TP_PASS Then GoTo failed
+            If Me.RunTest(gtf.GetLastError(), FLASH_ERROR_VERIFY_FAILED, "flmGetDeviceError", False) <> TP_PASS Then GoTo failed
+            If TestFlashProgramAndWait(gtf) <> TP_PASS Then GoTo failed
             If Me.RunTest(gtf.Verify(), 0, "flmVerify", False) <> TP_PASS Then GoTo failed
         Finally
             gtf.Close()
@@ -1773,9 +1771,9 @@ failed:
 
                 System.Threading.Thread.Sleep(100)
 
-                ' -1 is TF_FAIL, the worker's initial complete value, so its ProgramBlock must
+                ' TF_FAIL is the worker's initial complete value, so its ProgramBlock must
                 ' still be running.
-                If Me.RunTest(tft.complete, -1, "Background thread not complete", False) <> TP_PASS Then GoTo failed
+                If Me.RunTest(tft.complete, TF_FAIL, "Background thread not complete", False) <> TP_PASS Then GoTo failed
 
                 ' A second blocking program on the same device is expected to succeed. By the time
                 ' it returns, the worker's call must have finished with TF_PASS.
@@ -2109,10 +2107,10 @@ failed:
             Else
                 fail = TF_DEVICE_FAIL
             End If
-            ' A Nothing key and the one-character key "j" are both expected to fail with TF_FAIL
+            ' A Nothing key and INVALID_FORMAT_UNLOCK_KEY are both expected to fail with TF_FAIL
             ' on both interfaces.
             If Me.RunTest(Me.OpenOverrideKey(tf, Nothing), TF_FAIL, "Init", False) <> TP_PASS Then GoTo failed
-            If Me.RunTest(Me.OpenOverrideKey(tf, "j"), TF_FAIL, "Init", False) <> TP_PASS Then GoTo failed
+            If Me.RunTest(Me.OpenOverrideKey(tf, INVALID_FORMAT_UNLOCK_KEY), TF_FAIL, "Init", False) <> TP_PASS Then GoTo failed
             ' Each interface reports a wrong key differently. The legacy open is expected to
             ' return TF_FAIL and the multi open TF_DEVICE_FAIL, as chosen in fail above.
             If Me.RunTest(Me.OpenOverrideKey(tf, WRONG_UNLOCK_KEY), fail, "Init", False) <> TP_PASS Then GoTo failed

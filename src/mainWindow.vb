@@ -222,11 +222,11 @@ Friend Class MainWindow
 		Log("***********************************************************")
 
 		' Test loop
-		Dim testResult As Integer = 1
+		Dim testResult As Integer = Test.PASS
 		attemptCount = 1
-		' testResult starts at 1, so the first attempt runs whenever tot is at least 1. After
-		' that, with Stop on Failure ticked, any result other than 1 ends the loop.
-		While ((attemptCount <= tot) And (testResult = 1 OrElse Not StopOnFailChkBox.Checked))
+		' testResult starts at PASS, so the first attempt runs whenever tot is at least 1. After
+		' that, with Stop on Failure ticked, any result other than PASS ends the loop.
+		While ((attemptCount <= tot) And (testResult = Test.PASS OrElse Not StopOnFailChkBox.Checked))
 
 			Log("***********************************************************")
 			Log("ATTEMPT " & CStr(attemptCount) & "/" & CStr(tot))
@@ -244,7 +244,7 @@ Friend Class MainWindow
 			Dim timeTaken As Double = (Environment.TickCount - timeNow) / 1000
 
 			Log("***********************************************************")
-			If (testResult = 1) Then
+			If (testResult = Test.PASS) Then
 				Log("* PLAN " & testCfg.Name & " PASSED in " & String.Format("{0:F}", timeTaken) & "s")
 			Else
 				Log("* PLAN " & testCfg.Name & " FAILED in " & String.Format("{0:F}", timeTaken) & "s")
