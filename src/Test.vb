@@ -245,15 +245,13 @@ Friend MustInherit Class Test
     ''' DllNotFoundException propagates to the caller.
     ''' </summary>
     Public Function TargetDllsExist() As Boolean
-        Dim DetectOK As Boolean = False
         TargetDllsExist = False
         Try
             DllsExistTestFunc()
-            DetectOK = True
         Catch ex As System.DllNotFoundException
             Exit Function
         End Try
-        If DetectOK = True Then Return True
+        Return True
     End Function
 
     Protected Shared ReadOnly Property SPIUnlockRequired() As Boolean

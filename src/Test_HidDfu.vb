@@ -126,10 +126,10 @@ Friend Class Test_HidDfu
             Exit Function
         End If
         Log("Version number:")
-        Log(vbTab & "Major = " & CUInt(major))
-        Log(vbTab & "Minor = " & CUInt(minor))
-        Log(vbTab & "Release = " & CUInt(release))
-        Log(vbTab & "Build = " & CUInt(build))
+        Log(vbTab & "Major = " & major)
+        Log(vbTab & "Minor = " & minor)
+        Log(vbTab & "Release = " & release)
+        Log(vbTab & "Build = " & build)
 
         TestPlan_Versions = Test.PASS
     End Function
@@ -140,12 +140,12 @@ Friend Class Test_HidDfu
     ''' from starting it.
     ''' </summary>
     Private Function WaitForCompletion() As Int32
-        Dim result As Byte = Nothing
+        Dim progress As Byte
         Do
-            result = HidDfu.hidDfuGetProgress()
-            Log("Progress = " & result & "%")
+            progress = HidDfu.hidDfuGetProgress()
+            Log("Progress = " & progress & "%")
             Thread.Sleep(500)
-        Loop While result <> 100
+        Loop While progress <> 100
         WaitForCompletion = HidDfu.hidDfuGetResult
     End Function
 

@@ -7,8 +7,7 @@ Friend Class Test_TestE2
     ' Subject dynamic link library name
     Public Overrides ReadOnly Property SubjectDllName() As String
         Get
-            Dim dllName As String = "TestE2"
-            Return dllName
+            Return "TestE2"
         End Get
     End Property
 
@@ -140,31 +139,17 @@ Friend Class Test_TestE2
 
     Private Function GetTestFilePath(ByVal identifier As String) As String
 
-        Dim filepath As String
-        Dim retstr As String
-
         ' TestFilesFolder is joined with no separator. Example: size 128 and "_prog" give
         ' TestFilesFolder + "te2_128kbit_prog.xpv".
-        filepath = TestFilesFolder + TE2_FILE_PREFIX + e2DeviceSize.ToString + TE2_FILE_SIZE_UNITS + identifier + TE2_FILE_EXTENSION
-
-        retstr = filepath
-
-        Return retstr
+        Return TestFilesFolder + TE2_FILE_PREFIX + e2DeviceSize.ToString + TE2_FILE_SIZE_UNITS + identifier + TE2_FILE_EXTENSION
 
     End Function
 
     Private Function GetE2ApiTestFilePath(ByVal identifier As String) As String
 
-        Dim filepath As String
-        Dim retstr As String
-
         ' Adds "/" before the name. Example: size 128 and "_prog" give TestFilesFolder +
         ' "/e2_128kbit_prog.xpv".
-        filepath = TestFilesFolder + "/" + E2_FILE_PREFIX + e2DeviceSize.ToString + TE2_FILE_SIZE_UNITS + identifier + TE2_FILE_EXTENSION
-
-        retstr = filepath
-
-        Return retstr
+        Return TestFilesFolder + "/" + E2_FILE_PREFIX + e2DeviceSize.ToString + TE2_FILE_SIZE_UNITS + identifier + TE2_FILE_EXTENSION
 
     End Function
 
@@ -231,8 +216,7 @@ Friend Class Test_TestE2
         status = RunTest(result, expected, Name, Separator)
 
         If (status <> TEST_PASSED) Then
-            Dim errstring As String = Marshal.PtrToStringAnsi(te2GetLastError)
-            Log("  te2GetLastError returned: " + errstring)
+            Log("  te2GetLastError returned: " + Marshal.PtrToStringAnsi(te2GetLastError))
         End If
 
         Return status
@@ -502,29 +486,17 @@ Friend Class Test_TestE2
     End Function
 
     Function TestGangBlockingAuto() As Integer
-        Dim status As Integer = TEST_FAILED
-
-        status = TestGangBlockingMain(0, &H3)
-
-        Return status
+        Return TestGangBlockingMain(0, &H3)
 
     End Function
 
     Function TestGangBlocking() As Integer
-        Dim status As Integer = TEST_FAILED
-
-        status = TestGangBlockingMain(&H3, &H3)
-
-        Return status
+        Return TestGangBlockingMain(&H3, &H3)
 
     End Function
 
     Function TestGangBlockingPartialFailure() As Integer
-        Dim status As Integer = TEST_FAILED
-
-        status = TestGangBlockingMain(&H3, &H1)
-
-        Return status
+        Return TestGangBlockingMain(&H3, &H1)
 
     End Function
 
@@ -665,7 +637,7 @@ Friend Class Test_TestE2
 
         If partialFailureExpected And numDev > 1 Then
             'there were actually two devices and they got fewer failures than they should have
-            Log(String.Format("Make sure second device is disconnected"))
+            Log("Make sure second device is disconnected")
             IncrementFailures()
             Return status
         End If
@@ -810,10 +782,7 @@ Friend Class Test_TestE2
     End Function
 
     Private Function WaitForCompletion() As Integer
-        Dim status As Integer = TEST_FAILED
-
         Const POLLING_TIME_IN_MS As Integer = 100
-        Dim result As Integer = -1
 
         ' Do not expect a timeout.
         ' te2IsBusy will block if unit completes before timeout
@@ -825,9 +794,7 @@ Friend Class Test_TestE2
 
         ' The operation's outcome comes from te2GetResult once busy clears, not from the call
         ' that started it.
-        status = te2GetResult()
-
-        Return status
+        Return te2GetResult()
 
     End Function
 
@@ -911,8 +878,7 @@ Friend Class Test_TestE2
         End If
 
         If status <> TEST_PASSED Then
-            Dim errstring As String = Marshal.PtrToStringAnsi(te2GetLastError)
-            Log("  te2GetLastError returned: " + errstring)
+            Log("  te2GetLastError returned: " + Marshal.PtrToStringAnsi(te2GetLastError))
             te2Close()
         End If
 

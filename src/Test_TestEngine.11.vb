@@ -14,8 +14,6 @@ Partial Friend Class Test_TestEngine
     Private Function TestPlanBLE() As Integer
         'Set out success flag.
         Dim success As Integer = FAILED
-        'Variables for result messages
-        Dim resstr0 As String
         ' UShort limits the reported count to 65535.
         Dim rxPkts As UShort
 
@@ -41,8 +39,7 @@ Partial Friend Class Test_TestEngine
             Exit Function
         End If
 
-        resstr0 = "BLE packet count = " + rxPkts.ToString()
-        Me.Log(resstr0)
+        Me.Log("BLE packet count = " + rxPkts.ToString())
 
         ' The master keeps transmitting until the count has been read and is stopped before the
         ' threshold check.
@@ -50,7 +47,7 @@ Partial Friend Class Test_TestEngine
 
         ' At least 1500 packets must arrive in the 1000 ms window; exactly 1500 passes.
         If rxPkts < 1500 Then
-            Me.Log("ERROR: Packets received are less than the minimum expected packets (" + CUShort(1500).ToString() + ")")
+            Me.Log("ERROR: Packets received are less than the minimum expected packets (1500)")
             Me.IncrementFailures()
         Else
             success = PASSED
@@ -354,7 +351,7 @@ Partial Friend Class Test_TestEngine
             ' The key is written as 32 lowercase hex digits, eight per word with no separators.
             ' For example, &H12345678 becomes 12345678 and &HFEDCBA9 becomes 0fedcba9.
             Dim writer As System.IO.StreamWriter
-            Dim keyFilePath As String = Application.StartupPath.ToString & "\custKey.txt"
+            Dim keyFilePath As String = Application.StartupPath & "\custKey.txt"
             writer = System.IO.File.CreateText(keyFilePath)
             Dim ctr As Integer
             For ctr = 0 To customerKey.Length - 1
@@ -363,10 +360,10 @@ Partial Friend Class Test_TestEngine
             writer.Close()
 
             Dim piProc As New System.Diagnostics.Process
-            piProc.StartInfo.FileName = Application.StartupPath.ToString & "\spiunlock.exe"
+            piProc.StartInfo.FileName = Application.StartupPath & "\spiunlock.exe"
 
             If Not IO.File.Exists(piProc.StartInfo.FileName) Then
-                Me.Log("Can't find spiunlock.exe in " + Application.StartupPath.ToString)
+                Me.Log("Can't find spiunlock.exe in " + Application.StartupPath)
                 Me.IncrementFailures()
                 Exit Function
             End If

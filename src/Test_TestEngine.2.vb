@@ -319,13 +319,11 @@ exit_function:
     Private Function TestPlanIterations() As Integer
 
         Dim return_value As Integer = 0
-        Dim log_string As String 'string to log
 
         Log(STR_SEPARATOR)
         ' The address is logged as nap-uap-lap in hex.
         If RunTest(psReadBdAddr(master.Handle, master.BtAddr.lap, master.BtAddr.uap, master.BtAddr.nap), 1, "psReadBdAddr", False) <> 1 Then GoTo exit_function 'read BD ADDR
-        log_string = "Bluetooth Address = " & Hex(master.BtAddr.nap) & "-" & Hex(master.BtAddr.uap) & "-" & Hex(master.BtAddr.lap)
-        Log(log_string) 'log BD ADDR
+        Log("Bluetooth Address = " & Hex(master.BtAddr.nap) & "-" & Hex(master.BtAddr.uap) & "-" & Hex(master.BtAddr.lap)) 'log BD ADDR
 
         return_value = 1
 exit_function:

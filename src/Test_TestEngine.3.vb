@@ -109,11 +109,11 @@ Partial Friend Class Test_TestEngine : Inherits Test
             Log("Error: Out of range test failed")
         ElseIf RunTest(radiotestCalcXtalOffset(2402, 2402.0168, offset), 1, "radiotestCalcXtalOffset", False) <> PASS Then
         ElseIf offset <> 7 Then
-            Log("Error: offset (" & offset.ToString & ") not as expected (" & CShort(7).ToString & ")")
+            Log("Error: offset (" & offset.ToString & ") not as expected (7)")
             IncrementFailures()
         ElseIf RunTest(radiotestCalcXtalOffset(2402, 2401.9832, offset), 1, "radiotestCalcXtalOffset", False) <> PASS Then
         ElseIf offset <> -7 Then
-            Log("Error: offset (" & offset.ToString & ") not as expected (" & CShort(-7).ToString & ")")
+            Log("Error: offset (" & offset.ToString & ") not as expected (-7)")
             IncrementFailures()
         ElseIf RunTest(psWriteXtalOffset(master.Handle, offset), 1, "psWriteXtalOffset", False) <> PASS Then
         ElseIf RunTest(psReadXtalOffset(master.Handle, after), 1, "psReadXtalOffset", False) <> PASS Then

@@ -180,7 +180,7 @@ Partial Friend Class Test_TestEngine
                 Hex(inquiryLap(foundIt)))
 
             ' Same value already stored in slave.ClockOffset.
-            Log("Clock Offset : " & CUInt(clockOffset(foundIt)))
+            Log("Clock Offset : " & clockOffset(foundIt))
 
             TestDMInquiry = 1
         Else
@@ -291,7 +291,7 @@ Partial Friend Class Test_TestEngine
                 Hex(inquiryUap(foundIt)) & "-" & _
                 Hex(inquiryLap(foundIt)))
 
-            Log("Clock Offset : " & CUInt(clockOffset(foundIt)))
+            Log("Clock Offset : " & clockOffset(foundIt))
 
             TestHCIInquiry = 1
         Else
@@ -658,12 +658,9 @@ Partial Friend Class Test_TestEngine
     Private Function TestHCIConnectionMultiple() As Integer
 
         Dim count As Integer
-        Dim descriptionString As String
-        Dim LostBytes(4) As Long
 
         TestHCIConnectionMultiple = 0
         count = 0
-        descriptionString = Space(247)
 
         ' Get the BT address
         If RunTest(TestEngine.psReadBdAddr(slave.Handle, slave.BtAddr.lap, slave.BtAddr.uap, slave.BtAddr.nap), 1, "psReadBdAddr", False) <> 1 Then

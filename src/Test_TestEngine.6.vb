@@ -124,11 +124,11 @@ Partial Friend Class Test_TestEngine
             Next
             If hciRet = 1 Then
                 Log("------------------")
-                Log("Packets received = " & CUInt(rxDataBuff(0)))
-                Log("Good packets = " & CUInt(rxDataBuff(1)))
-                Log("Corrected packets = " & CUInt(rxDataBuff(3)))
-                Log("RSSI value = " & CUInt(rxDataBuff(4)))
-                Log("RSSI valid = " & CUInt(rxDataBuff(5)))
+                Log("Packets received = " & rxDataBuff(0))
+                Log("Good packets = " & rxDataBuff(1))
+                Log("Corrected packets = " & rxDataBuff(3))
+                Log("RSSI value = " & rxDataBuff(4))
+                Log("RSSI valid = " & rxDataBuff(5))
             Else
                 hciRet = 0
                 IncrementFailures()
@@ -171,11 +171,11 @@ Partial Friend Class Test_TestEngine
             Next
             If hciRet = 1 Then
                 Log("------------------")
-                Log("Packets received = " & CUInt(rxDataBuff(0)))
-                Log("Good packets = " & CUInt(rxDataBuff(1)))
-                Log("Corrected packets = " & CUInt(rxDataBuff(3)))
-                Log("RSSI value = " & CUInt(rxDataBuff(4)))
-                Log("RSSI valid = " & CUInt(rxDataBuff(5)))
+                Log("Packets received = " & rxDataBuff(0))
+                Log("Good packets = " & rxDataBuff(1))
+                Log("Corrected packets = " & rxDataBuff(3))
+                Log("RSSI value = " & rxDataBuff(4))
+                Log("RSSI valid = " & rxDataBuff(5))
             Else
                 hciRet = 0
                 IncrementFailures()
@@ -221,7 +221,7 @@ Partial Friend Class Test_TestEngine
 
         If hciRet = 1 Then
             For loopCount = 0 To 9
-                Log("RSSI(" & loopCount & ") = " & CUInt(rssiBuff(loopCount)))
+                Log("RSSI(" & loopCount & ") = " & rssiBuff(loopCount))
             Next
         Else
             IncrementFailures()
@@ -308,7 +308,7 @@ Partial Friend Class Test_TestEngine
         Log("Bluetooth Address = " & Hex(master.BtAddr.nap) & "-" & Hex(master.BtAddr.uap) & "-" & Hex(master.BtAddr.lap))
 
         If RunTest(psReadHostInterface(master.Handle, hostInterface), 1, "psReadHostInterface", False) <> 1 Then Return result
-        Log("Host Interface = " & CUInt(hostInterface))
+        Log("Host Interface = " & hostInterface)
 
         ' radioTestTime is reused for the module ID and both trim times. Each value is logged
         ' before the next read overwrites it.
@@ -328,7 +328,7 @@ Partial Friend Class Test_TestEngine
         Log("Tx Offset Half MHz = " & xtalOffset)
 
         If RunTest(psReadRadiotestLoLvlTrimEnable(master.Handle, pioMask), 1, "psReadRadiotestLoLvlTrimEnable", False) <> 1 Then Return result
-        Log("Lo Lvl Trim Enable = " & CUInt(pioMask))
+        Log("Lo Lvl Trim Enable = " & pioMask)
 
         ' The power table is read only for chip types ordered below BC3_EXT. Up to 16 entries are
         ' requested, and each buffer holds 17.
@@ -340,7 +340,7 @@ Partial Friend Class Test_TestEngine
         End If
 
         usrValues(0) = Int(256 * Rnd())
-        Log("Writing Value To PSKEY_USR0 : " & CUInt(pioMask))
+        Log("Writing Value To PSKEY_USR0 : " & pioMask)
         ' pioMask now holds the Lo Lvl Trim Enable value read above, not the PIO protect mask.
         ' That value is what gets written to user key 0.
         writeData(0) = pioMask
@@ -351,7 +351,7 @@ Partial Friend Class Test_TestEngine
         ' nothing.
         If RunTest(psReadUsrValue(master.Handle, 0, 16, usrLength, usrValues), 1, "psReadUsrValue", False) <> 1 Then Return result
         For counter = 0 To usrLength - 1
-            Log(counter & ": Usr = " & CUInt(usrValues(counter)))
+            Log(counter & ": Usr = " & usrValues(counter))
         Next
 
         If (master.ChipType <> BCTypes.GEMINI) Then
@@ -364,7 +364,7 @@ Partial Friend Class Test_TestEngine
             Log("Read Offset = " & xtalOffset)
         Else
             If RunTest(psReadXtalFtrim(master.Handle, xtalFtrim), 1, "psReadXtalFtrim", False) <> 1 Then Return result
-            Log("Xtal Ftrim = " & CUInt(xtalFtrim))
+            Log("Xtal Ftrim = " & xtalFtrim)
         End If
 
         result = 1
@@ -382,7 +382,7 @@ Partial Friend Class Test_TestEngine
         ' Because Rnd is below 1, Int(256 * Rnd()) gives 0 to 255.
         Randomize()
         writeData(0) = Int(256 * Rnd())
-        Log("Writing " & CUInt(writeData(0)) & " to PSKEY_USR0")
+        Log("Writing " & writeData(0) & " to PSKEY_USR0")
 
         result = 0
 
@@ -393,7 +393,7 @@ Partial Friend Class Test_TestEngine
         writeData(0) = 0
 
         If RunTest(psRead(master.Handle, PSKEY_USR0, PS_STORES_IFR, 1, writeData, dataLength), 1, "psRead", False) <> 1 Then Return result
-        Log("Read " & CUInt(writeData(0)))
+        Log("Read " & writeData(0))
 
         If RunTest(psClear(master.Handle, PSKEY_USR0, PS_STORES_I), 1, "psClear", False) <> 1 Then Return result
 
@@ -439,7 +439,7 @@ Partial Friend Class Test_TestEngine
 
         If RunTest(psRead(master.Handle, PSKEY_BDADDR, PS_STORES_IFR, 4, writeData, dataLength), 1, "psRead", False) <> 1 Then Return result
 
-        Log("Read value : " & CUInt(writeData(0)))
+        Log("Read value : " & writeData(0))
 
         ' keySize is the size returned by psSize, which was already checked to be 4.
         If RunTest(psWrite(master.Handle, PSKEY_BDADDR, PS_STORES_I, keySize, readData), 1, "psWrite", False) <> 1 Then Return result

@@ -9,7 +9,6 @@ Partial Friend Class Test_TestEngine
     ''' </summary>
     Private Function TestPSWriteBdAddr() As Integer
         Dim pass As Integer = 0
-        Dim msg As String
         Dim bdaddrRead As BdAddr = New BdAddr(0, 0, 0)
         Dim bdaddrWrite As BdAddr = New BdAddr(0, 0, 0)
         ' Logged as NAP-UAP-LAP through Hex, which drops leading zeros, so this shows as
@@ -107,9 +106,8 @@ Partial Friend Class Test_TestEngine
             ' words. USR0 is expected to hold 1, 2, 3, 4 after the merge.
             Do
                 If usrRead(count) <> currentUTS Then match = False
-                ' The sum widens to Integer, and CType narrows it back to UInt16.
-                currentUTS = CType(currentUTS + 1, UInt16)
-                count = CType(count + 1, UInt16)
+                currentUTS = currentUTS + 1
+                count = count + 1
             Loop While count <= 3
             If Not match Then
                 Log("Data read after merge was not as expected (USR0)")
@@ -122,7 +120,7 @@ Partial Friend Class Test_TestEngine
                 count = 0
                 Do
                     If usrRead(count) <> usr1Values(count) Then match = False
-                    count = CType(count + 1, UInt16)
+                    count = count + 1
                 Loop While count <= 3
                 If Not match Then
                     Log("Data read after merge was not as expected (USR1)")
@@ -137,7 +135,7 @@ Partial Friend Class Test_TestEngine
 
                         ' The address was written with LAP &HF501 before the merge. It must read
                         ' &HF507 afterwards, with UAP and NAP unchanged.
-                        If mergedLap <> &HF507 Or mergedUap <> &H5B Or mergedNap <> CType(2, UInt16) Then
+                        If mergedLap <> &HF507 Or mergedUap <> &H5B Or mergedNap <> 2 Then
                             Log("Data read after merge was not as expected (BdAddr)")
                             IncrementFailures()
                         Else
@@ -157,7 +155,6 @@ Partial Friend Class Test_TestEngine
     Private Function TestRadio() As Integer
         Dim result() As UInt16
         Dim radioFD As Double
-        Dim msg As String
         Dim pass As Integer = 0
 
         If Not master.HQSupported Then
@@ -209,7 +206,6 @@ Partial Friend Class Test_TestEngine
 
     Private Function TestReset() As Long
         Dim pass As Long = 0
-        Dim result As Integer
 
         ' The slave is reset first. If its reset fails, the master is not reset.
         If RunTestBccmd(slave.Handle, bccmdSetColdReset(slave.Handle, TEST_WARM_RESET_TIMEOUT), 1, "bccmdSetColdReset") <> 1 Then Exit Function

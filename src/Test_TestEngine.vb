@@ -276,7 +276,7 @@ Partial Friend Class Test_TestEngine
         End If
 
         Log("Chip detected: " & chip.ToString)
-        target.ChipType = CType(chip, BCTypes)
+        target.ChipType = chip
         ' The promotion applies only when both match: ChipVer was TH_1_3 and the chip is BC4EXT or
         ' BC4ROM. Every other chip keeps the version the firmware reported.
         If target.ChipVer = BlueCoreVersions.TH_1_3 And _

@@ -218,12 +218,10 @@ Friend Class Test_TestFlash
     Private Const FLASH_ERROR_XAP_ERROR As Integer = 10
 
     Private Sub ForceLockableChipReset()
-        Dim pskey As String
-        pskey = Test.SPIUnlockKey
         ' In VB a Nothing string compares equal to "", so the prompt appears only when an unlock
         ' key is configured. MsgBox is modal, so the calling loop waits for the operator before
         ' opening the next interface.
-        If (pskey <> "") Then
+        If (Test.SPIUnlockKey <> "") Then
             MsgBox("Press the reset button on the chip.")
         End If
     End Sub
@@ -284,7 +282,6 @@ Friend Class Test_TestFlash
     ''' </summary>
     Private Function Open(ByVal tf As TestFlash_Interface) As Integer
         Dim transport As Integer
-        Dim retVal As Integer
 
         If (Me.GetConn(Test.ConnTarget.MASTER).SpiType = Transports.SpiTypes.LPT_SPI) Then
             transport = 1
@@ -292,8 +289,7 @@ Friend Class Test_TestFlash
             transport = 2
         End If
 
-        retVal = tf.Open(transport, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts))
-        Return retVal
+        Return tf.Open(transport, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts))
     End Function
 
     ''' <summary>
@@ -301,7 +297,6 @@ Friend Class Test_TestFlash
     ''' </summary>
     Private Function OpenOverrideKey(ByVal tf As TestFlash_Interface, ByRef unlockKey As String) As Integer
         Dim transport As Integer
-        Dim retVal As Integer
 
         If (Me.GetConn(Test.ConnTarget.MASTER).SpiType = Transports.SpiTypes.LPT_SPI) Then
             transport = 1
@@ -309,8 +304,7 @@ Friend Class Test_TestFlash
             transport = 2
         End If
 
-        retVal = tf.OpenOverrideKey(transport, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts), unlockKey)
-        Return retVal
+        Return tf.OpenOverrideKey(transport, Transports.GetSpiPortNumber(Me.GetConn(Test.ConnTarget.MASTER).spiTransOpts), unlockKey)
     End Function
 
 
@@ -679,7 +673,6 @@ failed:
 
     Private Function TestFlashGangSpawnMain(ByVal broadcastmask As UInt16) As Integer
         Dim flashResult As Integer
-        Dim result As Integer
         Dim progress As Integer
         Dim devError As Integer
         Dim numDevices As UInt16
@@ -712,8 +705,7 @@ failed:
         bitErrors = TestFlash.flGetBitErrorField()
         Me.Log(String.Format("flGetBitErrorField returned: 0x{0:X4}", bitErrors))
 
-        result = flashResult
-        Return result
+        Return flashResult
     End Function
 
     Public Function TestFlashSpiDetect() As Integer
@@ -846,13 +838,13 @@ failed:
     ''' </summary>
     Private Sub LogFirmwareIds(ByVal loaderId As UInt32, ByRef loaderName As String, ByVal stackId As UInt32, ByRef stackName As String)
         If loaderId = stackId And loaderName = stackName Then
-            Me.Log("" & vbTab & "Firmware id: " & loaderId & "(0x" & Hex(loaderId) & ")")
-            Me.Log("" & vbTab & "Firmware name: " & loaderName)
+            Me.Log(vbTab & "Firmware id: " & loaderId & "(0x" & Hex(loaderId) & ")")
+            Me.Log(vbTab & "Firmware name: " & loaderName)
         Else
-            Me.Log("" & vbTab & "Loader id: " & loaderId & "(0x" & Hex(loaderId) & ")")
-            Me.Log("" & vbTab & "Loader name: " & loaderName)
-            Me.Log("" & vbTab & "Stack id: " & stackId & "(0x" & Hex(stackId) & ")")
-            Me.Log("" & vbTab & "Stack name: " & stackName)
+            Me.Log(vbTab & "Loader id: " & loaderId & "(0x" & Hex(loaderId) & ")")
+            Me.Log(vbTab & "Loader name: " & loaderName)
+            Me.Log(vbTab & "Stack id: " & stackId & "(0x" & Hex(stackId) & ")")
+            Me.Log(vbTab & "Stack name: " & stackName)
         End If
     End Sub
 
@@ -874,7 +866,6 @@ failed:
         Dim table(PS_MAX_DATA * 2) As UInt16
         Dim wpKey(PS_MAX_DATA) As UInt16
         Dim rpKey(PS_MAX_DATA) As UInt16
-        Dim errCnt As Integer
 
         If (Me.chipFamily <> ChipFamilies.BlueCore) Then
             Me.Log("ERROR: Chip type not supported for this test plan")
@@ -893,7 +884,7 @@ failed:
             Return TP_FAIL
         End If
 
-        errCnt = TestFlash.get_firmware_id(firmwareId, table(0), version)
+        TestFlash.get_firmware_id(firmwareId, table(0), version)
         Me.Log("Firmware ID = " & firmwareId)
 
         ' write and read back the BDADDR and check it is OK
@@ -2136,9 +2127,7 @@ failed:
     ''' </summary>
     Private Sub LogDownloadTime(ByVal tf As TestFlash_Interface)
 
-        Dim dwnldTime As UInt32
-        dwnldTime = tf.GetDownloadTime()
-        Me.Log("Download time = " & dwnldTime / 1000 & " seconds")
+        Me.Log("Download time = " & tf.GetDownloadTime() / 1000 & " seconds")
     End Sub
 
     ''' <summary>

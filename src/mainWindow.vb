@@ -648,8 +648,6 @@ Friend Class MainWindow
     End Sub
 
     Private Sub TestFilesBrowseBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TestFilesBrowseBtn.Click
-        Dim result As DialogResult
-
         'if the path user gave is valid then use it as the starting point else use '\devhost\prodtest\truetesttester\testFiles'.
 
         If IO.Directory.Exists(TestFilesFolderEdit.Text) Then
@@ -658,9 +656,7 @@ Friend Class MainWindow
             FolderBrowserDlg.SelectedPath = IO.Path.GetFullPath(DEFAULT_REL_PATH_TO_TEST_FILES)
         End If
 
-        result = FolderBrowserDlg.ShowDialog()
-
-        If (result = DialogResult.OK) Then
+        If (FolderBrowserDlg.ShowDialog() = DialogResult.OK) Then
             TestFilesFolderEdit.Text = FolderBrowserDlg.SelectedPath
         End If
     End Sub
