@@ -61,16 +61,16 @@ Partial Friend Class Test_TestEngine
     Private Function TestDMInquiry() As Integer
 
         Dim i As Integer
-        ' A VB bound of 25 gives 26 elements, one more than the limit of 25 passed to
+        ' A VB bound of MAX_INQUIRY_RESULTS gives one element more than the limit passed to
         ' hciGetInquiryResults.
-        Dim inquiryLap(25) As UInt32
-        Dim inquiryUap(25) As Byte
-        Dim inquiryNap(25) As UInt16
+        Dim inquiryLap(MAX_INQUIRY_RESULTS) As UInt32
+        Dim inquiryUap(MAX_INQUIRY_RESULTS) As Byte
+        Dim inquiryNap(MAX_INQUIRY_RESULTS) As UInt16
         Dim numResps As UInt32
         Dim foundIt As Integer
         Dim linkCount As UInt16
         Dim linkHandle(1) As UInt16
-        Dim clockOffset(25) As UInt16
+        Dim clockOffset(MAX_INQUIRY_RESULTS) As UInt16
         Dim count As Integer
 
         TestDMInquiry = 0
@@ -146,7 +146,7 @@ Partial Friend Class Test_TestEngine
             End If
 
             ' Get the results
-            If RunTest(TestEngine.hciGetInquiryResults(master.Handle, inquiryLap, inquiryUap, inquiryNap, clockOffset, 25, numResps), 1, "hciGetInquiryResults", False) <> 1 Then
+            If RunTest(TestEngine.hciGetInquiryResults(master.Handle, inquiryLap, inquiryUap, inquiryNap, clockOffset, MAX_INQUIRY_RESULTS, numResps), 1, "hciGetInquiryResults", False) <> 1 Then
                 Exit Function
             End If
 
@@ -202,14 +202,14 @@ Partial Friend Class Test_TestEngine
     Private Function TestHCIInquiry() As Integer
 
         Dim i As Integer
-        Dim inquiryLap(25) As UInt32
-        Dim inquiryUap(25) As Byte
-        Dim inquiryNap(25) As UInt16
+        Dim inquiryLap(MAX_INQUIRY_RESULTS) As UInt32
+        Dim inquiryUap(MAX_INQUIRY_RESULTS) As Byte
+        Dim inquiryNap(MAX_INQUIRY_RESULTS) As UInt16
         Dim numResps As UInt32
         Dim foundIt As Integer
         Dim linkCount As UInt16
         Dim linkHandle(1) As UInt16
-        Dim clockOffset(25) As UInt16
+        Dim clockOffset(MAX_INQUIRY_RESULTS) As UInt16
         Dim count As Integer
 
         TestHCIInquiry = 0
@@ -262,7 +262,7 @@ Partial Friend Class Test_TestEngine
             End If
 
             ' Get the results
-            If RunTest(TestEngine.hciGetInquiryResults(master.Handle, inquiryLap, inquiryUap, inquiryNap, clockOffset, 25, numResps), 1, "hciGetInquiryResults", False) <> 1 Then
+            If RunTest(TestEngine.hciGetInquiryResults(master.Handle, inquiryLap, inquiryUap, inquiryNap, clockOffset, MAX_INQUIRY_RESULTS, numResps), 1, "hciGetInquiryResults", False) <> 1 Then
                 Exit Function
             End If
 

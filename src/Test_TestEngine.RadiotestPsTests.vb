@@ -197,7 +197,7 @@ Partial Friend Class Test_TestEngine
     ''' </summary>
     Private Function RunOutputPowerTest() As Integer
         Dim counter As Integer
-        Dim rssiBuff(100) As UInt16
+        Dim rssiBuff(RSSI_MAX_SAMPLE_SIZE) As UInt16
         Dim loopCount As Integer
         Dim hciRet As Integer
         Dim result As Integer = 0
@@ -209,11 +209,11 @@ Partial Friend Class Test_TestEngine
         End If
 
         If RunTest(radiotestTxstart(master.Handle, 2441, 25 * 2, 0, 0), 1, "radiotestTxstart", False) <> 1 Then Return result
-        If RunTest(radiotestRxstart2(slave.Handle, 2441, 0, 0, 10), 1, "radiotestRxstart2", False) <> 1 Then Return result
+        If RunTest(radiotestRxstart2(slave.Handle, 2441, 0, 0, RSSI_SAMPLE_SIZE), 1, "radiotestRxstart2", False) <> 1 Then Return result
 
         ' Ten samples are requested, and only entries 0 to 9 of the 101-entry buffer are logged.
         For counter = 1 To 10
-            hciRet = hqGetRssi(slave.Handle, RSSI_TIMEOUT, 10, rssiBuff)
+            hciRet = hqGetRssi(slave.Handle, RSSI_TIMEOUT, RSSI_SAMPLE_SIZE, rssiBuff)
             If (hciRet <> 0) Then
                 Exit For
             End If

@@ -38,10 +38,10 @@ Partial Friend Class Test_TestEngine
         ReDim data(10)
         ' Each of these four arrays holds 26 elements, and all four are passed together to
         ' hciGetInquiryResults.
-        ReDim laps(25)
-        ReDim uaps(25)
-        ReDim naps(25)
-        ReDim clockOffsets(25)
+        ReDim laps(MAX_INQUIRY_RESULTS)
+        ReDim uaps(MAX_INQUIRY_RESULTS)
+        ReDim naps(MAX_INQUIRY_RESULTS)
+        ReDim clockOffsets(MAX_INQUIRY_RESULTS)
 
         returnValue = 0
 
